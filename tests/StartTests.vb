@@ -1,0 +1,62 @@
+Imports System.IO
+Imports Xunit
+
+Public Class StartTests
+
+    <Fact>
+    Public Sub InitCreatesTheSeasonDatabaseAndARecordIsFoundAgain()
+        Dim inst = TestInstall.Current
+        Dim GT = TestInstall.GT
+        Assert.True(File.Exists(inst.P("Local", "LOCALDB", TestInstall.Season, "GTransmission.mdb")))
+        Assert.True(File.Exists(inst.P("Local", "LocalIni", TestInstall.Season, "GTransmission.ini")))
+        Assert.Equal(GBasic.GDeclaration.EDBDriverType.EDTAccess, GT.BaseType)
+        Assert.Equal("GTransmission" & TestInstall.Season, GT.DSN)
+
+        Dim ts As New GTransmission.GTransmissionState
+        ts.CashDeskCode.Value = "START"
+        ts.TFunction = GTransmission.GTransmissionModel.ETransmissionDirection.ETDirGD
+        ts.TransmissionDate.Value = #2024-03-01 10:20:30#
+        Assert.True(ts.AddNew(True))
+
+        GT.DisconnectDB()
+        Assert.Equal(GBasic.GDeclaration.EDBDriverType.DriverNULL, GT.BaseType)
+        Assert.True(GT.ConnectDB())
+        Dim found As New GTransmission.GTransmissionState
+        Assert.True(GT.FindTransmissionState(ts.CashDeskCode, ts.TFunction, found))
+        Assert.Equal(#2024-03-01 10:20:30#, found.TransmissionDate.Value)
+        Assert.Equal(inst.P("Data") & "\Worktrans", GT.GetLocalWorkTrans())
+    End Sub
+
+    ''' <summary>Runs GT.Init in a fresh AppDomain, where GT and InitOK are new.</summary>
+    Public Class FreshStart
+        Inherits MarshalByRefObject
+        Public Function Init(ByVal settingsFile As String) As String
+            Environment.SetEnvironmentVariable("G7INI", settingsFile)
+            Dim GT = New GTransmission.GTGlobal().GT
+            If GT.Init() Then Return ""
+            Return GT.Error.ToString()
+        End Function
+    End Class
+
+    Private Shared Function InitElsewhere(ByVal settingsFile As String) As String
+        Dim saved = Environment.GetEnvironmentVariable("G7INI")
+        Dim dom = AppDomain.CreateDomain("fresh", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            Dim fs = CType(dom.CreateInstanceAndUnwrap(GetType(FreshStart).Assembly.FullName, GetType(FreshStart).FullName), FreshStart)
+            Return fs.Init(settingsFile)
+        Finally
+            AppDomain.Unload(dom)
+            Environment.SetEnvironmentVariable("G7INI", saved)
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub InitFailsWhenTheSettingsFileOrGTransmissionIniIsMissing()
+        Dim msg = InitElsewhere(Path.Combine(Path.GetTempPath(), "no-such-settings.ini"))
+        Assert.Contains("settings file", msg)
+
+        Dim noIni As New TestInstall("", False)
+        msg = InitElsewhere(noIni.SettingsFile)
+        Assert.Contains("GTransmission.ini", msg)
+    End Sub
+End Class
