@@ -208,7 +208,7 @@ Public Class GMTransmission
                 b = False
             Else
                 SCTransmissionState.CompanyCode.SQLToVB(MyResult.rdoColumns("CompanyCode").Value)
-                SCTransmissionState.NameConfig.SQLToVB(MyResult.rdoColumns("NameConfig"))
+                SCTransmissionState.NameConfig.SQLToVB(MyResult.rdoColumns("NameConfig").Value)
                 SCTransmissionState.TypeConfig = MyResult.rdoColumns("TypeConfig").Value
                 SCTransmissionState.CashDeskCode.SQLToVB(MyResult.rdoColumns("CashDeskCode").Value)
                 SCTransmissionState.TransmissionDate.Value = MyResult.rdoColumns("TransmissionDate").Value

@@ -196,9 +196,9 @@ Imports GData
 		GOK = ValidateUpdate()
 		If GOK Then
 			If FoundInTransmissionConfig Then
-				GOK = MTransmission.AddNewTransmissionConfig(Me, GCommit)
-			Else
 				GOK = MTransmission.UpdateTransmissionConfig(Me, GCommit)
+			Else
+				GOK = MTransmission.AddNewTransmissionConfig(Me, GCommit)
 
 			End If
 		End If

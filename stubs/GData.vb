@@ -53,14 +53,42 @@ Namespace GData
             End Get
         End Property
 
+        ''' <summary>DataInfo.LastUpdateDate; the null date when there is none.</summary>
         Public ReadOnly Property LastUpdateDate As GBasic.GBDate
             Get
-                Throw New NotImplementedException()
+                Dim d As New GBasic.GBDate
+                Dim rs As GBasic.GMDBResultSet = Query("SELECT LastUpdateDate FROM DataInfo")
+                If rs IsNot Nothing AndAlso Not rs.EOF Then d.SQLToVB(rs.rdoColumns("LastUpdateDate").Value) Else d.SetDateTimeNull()
+                Return d
             End Get
         End Property
 
         Public Function FindCashDesk(ByVal companyCode As GBasic.GBString, ByVal cashDeskCode As GBasic.GBString, ByRef cd As GCashDesk) As Boolean
-            Throw New NotImplementedException()
+            Dim rs As GBasic.GMDBResultSet = Query("SELECT CompanyCode, Code, Label, NetworkPath, UseFtp FROM CashDesk WHERE CompanyCode = @p0 AND Code = @p1", companyCode.Value, cashDeskCode.Value)
+            If rs Is Nothing OrElse rs.EOF Then Return False
+            If cd Is Nothing Then cd = New GCashDesk
+            cd.Fill(rs)
+            Return True
+        End Function
+
+        ''' <summary>The stand-in's own reads: one statement with parameters @p0, @p1, ... on the GData file; Nothing on error.</summary>
+        Friend Function Query(ByVal sql As String, ByVal ParamArray args() As Object) As GBasic.GMDBResultSet
+            Try
+                Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & GBasic.GMDB.LocalPath(DB.FileName) & ";Pooling=False")
+                    cn.Open()
+                    Using cmd As New Mono.Data.Sqlite.SqliteCommand(sql, cn)
+                        For i As Integer = 0 To args.Length - 1
+                            cmd.Parameters.AddWithValue("@p" & i, args(i))
+                        Next
+                        Using rd As Mono.Data.Sqlite.SqliteDataReader = cmd.ExecuteReader()
+                            Return New GBasic.GMDBResultSet(rd)
+                        End Using
+                    End Using
+                End Using
+            Catch ex As Exception
+                GBasic.GBGlobal.GB.Error.InitWithString(ex.Message, GBasic.GDeclaration.EErrorLevel.ErrorLevelError, "GGData", "Query", sql)
+                Return Nothing
+            End Try
         End Function
     End Class
 
@@ -71,9 +99,24 @@ Namespace GData
         Public NetworkPath As New GBasic.GBString
         Public UseFtp As Boolean
 
+        ''' <summary>The master named by this cash desk's Transmission row for the direction.</summary>
         Public Function FindMaster(ByRef master As GCashDesk, ByVal direction As GDeclaration.ETransmissionDirection) As Boolean
-            Throw New NotImplementedException()
+            Dim rs As GBasic.GMDBResultSet = GDGlobal.GD.Query("SELECT Master_CompanyCode, Master_Code FROM Transmission WHERE CompanyCode = @p0 AND Code = @p1 AND TFunction = @p2", CompanyCode.Value, Code.Value, CInt(direction))
+            If rs Is Nothing OrElse rs.EOF Then Return False
+            If master Is Nothing Then master = New GCashDesk
+            master.CompanyCode.SQLToVB(rs.rdoColumns("Master_CompanyCode").Value)
+            master.Code.SQLToVB(rs.rdoColumns("Master_Code").Value)
+            GDGlobal.GD.FindCashDesk(master.CompanyCode, master.Code, master)
+            Return True
         End Function
+
+        Friend Sub Fill(ByVal rs As GBasic.GMDBResultSet)
+            CompanyCode.SQLToVB(rs.rdoColumns("CompanyCode").Value)
+            Code.SQLToVB(rs.rdoColumns("Code").Value)
+            Label.SQLToVB(rs.rdoColumns("Label").Value)
+            NetworkPath.SQLToVB(rs.rdoColumns("NetworkPath").Value)
+            UseFtp = CBool(rs.rdoColumns("UseFtp").Value)
+        End Sub
     End Class
 
     Public Class GCompany
@@ -84,16 +127,32 @@ Namespace GData
     End Class
 
     Public Class GDataProxy
+        ''' <summary>The cash desk's row, or Nothing.</summary>
         Public Shared Function GetCashDesk(ByVal companyCode As GBasic.GBString, ByVal cashDeskCode As GBasic.GBString) As GCashDesk
-            Throw New NotImplementedException()
+            Dim cd As GCashDesk = Nothing
+            If GDGlobal.GD.FindCashDesk(companyCode, cashDeskCode, cd) Then Return cd
+            Return Nothing
         End Function
 
+        ''' <summary>The company's FTP settings, or Nothing.</summary>
         Public Shared Function GetCompany(ByVal companyCode As GBasic.GBString) As GCompany
-            Throw New NotImplementedException()
+            Dim rs As GBasic.GMDBResultSet = GDGlobal.GD.Query("SELECT FtpEnabled, FtpHost, FtpUser, FtpPassword FROM Company WHERE Code = @p0", companyCode.Value)
+            If rs Is Nothing OrElse rs.EOF Then Return Nothing
+            Dim c As New GCompany
+            c.FtpEnabled = CBool(rs.rdoColumns("FtpEnabled").Value)
+            c.FtpHost = If(IsDBNull(rs.rdoColumns("FtpHost").Value), "", CStr(rs.rdoColumns("FtpHost").Value))
+            c.FtpUser = If(IsDBNull(rs.rdoColumns("FtpUser").Value), "", CStr(rs.rdoColumns("FtpUser").Value))
+            c.FtpPassword = If(IsDBNull(rs.rdoColumns("FtpPassword").Value), "", CStr(rs.rdoColumns("FtpPassword").Value))
+            Return c
         End Function
 
+        ''' <summary>The company's cash desk flagged Central, or Nothing.</summary>
         Public Shared Function GetCentral(ByVal companyCode As String) As GCashDesk
-            Throw New NotImplementedException()
+            Dim rs As GBasic.GMDBResultSet = GDGlobal.GD.Query("SELECT CompanyCode, Code, Label, NetworkPath, UseFtp FROM CashDesk WHERE CompanyCode = @p0 AND Central = 1", companyCode)
+            If rs Is Nothing OrElse rs.EOF Then Return Nothing
+            Dim cd As New GCashDesk
+            cd.Fill(rs)
+            Return cd
         End Function
 
         Public Shared Function ExecuteQueryWithResult(ByVal sql As String, ByRef rs As GBasic.GMDBResultSet, ByRef count As Integer) As Boolean
