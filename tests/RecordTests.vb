@@ -38,11 +38,17 @@ Public Class RecordTests
         Dim found As New GTransmissionState
         Assert.True(GT.FindTransmissionState(S("TS1"), GTransmissionModel.ETransmissionDirection.ETDirAD, found))
         Assert.Equal(#2024-04-02 09:30:00#, found.TransmissionDate.Value)
+        ts.TransmissionDate.Value = #2024-04-03 10:00:00#
+        Assert.True(ts.AddNew(True))
         Dim first As New GTransmissionState
         Assert.True(GT.FindFirstTransmissionState(S("TS1"), GTransmissionModel.ETransmissionDirection.ETDirAD, first))
-        Assert.Equal("TS1", first.CashDeskCode.Value)
         Assert.Equal(GTransmissionModel.ETransmissionDirection.ETDirAD, first.TFunction)
+        Dim dates As New List(Of Date) From {first.TransmissionDate.Value}
+        Assert.True(GT.FindNextTransmissionState(first))
+        dates.Add(first.TransmissionDate.Value)
         Assert.False(GT.FindNextTransmissionState(first))
+        Assert.Contains(#2024-04-02 09:30:00#, dates)
+        Assert.Contains(#2024-04-03 10:00:00#, dates)
 
         Assert.True(ts.Delete(True))
         Assert.False(GT.FindTransmissionState(S("TS1"), GTransmissionModel.ETransmissionDirection.ETDirAD, found))
