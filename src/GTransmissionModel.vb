@@ -910,10 +910,10 @@ On Error GoTo 0
                         .bDelete = TMItem.bDelete
 
                     End With
-                    ' The key is the full local path in upper case and is what the zip rename
-                    ' callback looks up. Adding the same key twice raises an error, so two Files
-                    ' lines must not match the same file.
-                    collFiles.Add(TMFile, UCase(strLocal))
+                    ' The key is the full local path in upper case, with "\" for "/" as the zip
+                    ' rename callback looks it up. Adding the same key twice raises an error, so
+                    ' two Files lines must not match the same file.
+                    collFiles.Add(TMFile, UCase(Replace(strLocal, "/", "\")))
                 End If
                 ' A name without wildcards yields at most one file.
                 If Not bOnlyFiles Then Exit Do

@@ -121,7 +121,7 @@ Namespace GBasic
         End Function
 
         Public Function IsDestinationOK(ByVal root As String, ByVal dest As String) As Boolean
-            Return MakePath(ConcatDirectoryFile(root, dest))
+            Return MakePath(If(Path.IsPathRooted(dest), dest, ConcatDirectoryFile(root, dest)))
         End Function
 
         Public Function ConcatDirectoryFile(ByVal dir As String, ByVal file As String) As String
@@ -1000,19 +1000,97 @@ Namespace GBasic
         End Sub
     End Class
 
+    ''' <summary>
+    ''' Info-ZIP style zip on SharpZipLib. Return codes: 0 success, otherwise the Info-ZIP ZE_/UE_
+    ''' code (ZE_OPEN 18, ZE_CREAT 15, UE_STRUCT 3, UE_OPEN 29).
+    ''' </summary>
     Public Class GZip
         Public Event ZipRenameCallback(ByRef ItemName As String, ByRef iDate As Integer, ByRef iTime As Integer, ByRef lAttrib As Integer, ByRef OrigItemName As String, ByRef rc As Integer)
 
+        ''' <summary>
+        ''' Zips a list of space-separated, optionally quoted files. Each entry is offered to
+        ''' ZipRenameCallback with its Info-ZIP name (forward slashes) as OrigItemName and is
+        ''' stored under the ItemName the handler gives back. Multi-volume is not rebuilt.
+        ''' </summary>
         Public Function ZIPFiles(ByVal comment As String, ByVal fileList As String, ByVal zipPath As String, Optional ByVal p4 As Object = Nothing, Optional ByVal bMultiVolume As Boolean = False) As Short
-            Throw New NotImplementedException()
+            Dim files As New List(Of String)
+            For Each m As Match In Regex.Matches(fileList, """([^""]*)""|(\S+)")
+                files.Add(If(m.Groups(1).Success, m.Groups(1).Value, m.Groups(2).Value))
+            Next
+            For Each f As String In files
+                If Not File.Exists(GMDB.LocalPath(f)) Then
+                    GBGlobal.GB.Error.InitWithString("Cannot open " & f, GDeclaration.EErrorLevel.ErrorLevelError, "GZip", "ZIPFiles", zipPath)
+                    Return 18
+                End If
+            Next
+            Try
+                Using zs As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(GMDB.LocalPath(zipPath)))
+                    zs.SetComment(comment)
+                    For Each f As String In files
+                        Dim info As New FileInfo(GMDB.LocalPath(f))
+                        Dim t As Date = info.LastWriteTime
+                        Dim origName As String = f.Replace("\"c, "/"c)
+                        Dim itemName As String = Regex.Replace(origName, "^([A-Za-z]:)?/*", "")
+                        Dim iDate As Integer = ((t.Year - 1980) << 9) Or (t.Month << 5) Or t.Day
+                        Dim iTime As Integer = (t.Hour << 11) Or (t.Minute << 5) Or (t.Second \ 2)
+                        Dim lAttrib As Integer = CInt(info.Attributes)
+                        Dim rc As Integer = 0
+                        RaiseEvent ZipRenameCallback(itemName, iDate, iTime, lAttrib, origName, rc)
+                        zs.PutNextEntry(New ICSharpCode.SharpZipLib.Zip.ZipEntry(itemName) With {.DateTime = t, .Size = info.Length})
+                        Using fs As FileStream = info.OpenRead()
+                            fs.CopyTo(zs)
+                        End Using
+                        zs.CloseEntry()
+                    Next
+                End Using
+                Return 0
+            Catch ex As Exception
+                GBGlobal.GB.Error.InitWithString(ex.Message, GDeclaration.EErrorLevel.ErrorLevelError, "GZip", "ZIPFiles", zipPath)
+                Return 15
+            End Try
         End Function
 
+        ''' <summary>Extracts the entries whose name matches fileSpec ("*.*" is every entry) into destFolder.</summary>
         Public Function UnZIPFiles(ByVal zipPath As String, ByVal destFolder As String, ByVal fileSpec As String, Optional ByVal p4 As Object = Nothing, Optional ByVal bKeepFolders As Boolean = True, Optional ByVal p6 As Object = Nothing, Optional ByVal bBatch As Boolean = False) As Short
-            Throw New NotImplementedException()
+            Dim zf As ICSharpCode.SharpZipLib.Zip.ZipFile
+            Try
+                zf = New ICSharpCode.SharpZipLib.Zip.ZipFile(GMDB.LocalPath(zipPath))
+            Catch ex As Exception
+                GBGlobal.GB.Error.InitWithString(ex.Message, GDeclaration.EErrorLevel.ErrorLevelError, "GZip", "UnZIPFiles", zipPath)
+                Return 3
+            End Try
+            Try
+                For Each e As ICSharpCode.SharpZipLib.Zip.ZipEntry In zf
+                    If Not e.IsFile Then Continue For
+                    Dim name As String = e.Name.Replace("\"c, "/"c)
+                    If Not (fileSpec = "*.*" OrElse name.Substring(name.LastIndexOf("/"c) + 1) Like fileSpec) Then Continue For
+                    If Not bKeepFolders Then name = name.Substring(name.LastIndexOf("/"c) + 1)
+                    Dim target As String = Path.Combine(GMDB.LocalPath(destFolder), name.Replace("/"c, Path.DirectorySeparatorChar))
+                    Directory.CreateDirectory(Path.GetDirectoryName(target))
+                    Using src As Stream = zf.GetInputStream(e), dst As FileStream = File.Create(target)
+                        src.CopyTo(dst)
+                    End Using
+                    File.SetLastWriteTime(target, e.DateTime)
+                Next
+                Return 0
+            Catch ex As Exception
+                GBGlobal.GB.Error.InitWithString(ex.Message, GDeclaration.EErrorLevel.ErrorLevelError, "GZip", "UnZIPFiles", zipPath)
+                Return 29
+            Finally
+                zf.Close()
+            End Try
         End Function
 
         Public Function GetComment(ByVal zipPath As String, ByRef comment As String) As Boolean
-            Throw New NotImplementedException()
+            Try
+                Using zf As New ICSharpCode.SharpZipLib.Zip.ZipFile(GMDB.LocalPath(zipPath))
+                    comment = zf.ZipFileComment
+                End Using
+                Return True
+            Catch ex As Exception
+                GBGlobal.GB.Error.InitWithString(ex.Message, GDeclaration.EErrorLevel.ErrorLevelError, "GZip", "GetComment", zipPath)
+                Return False
+            End Try
         End Function
     End Class
 

@@ -53,9 +53,16 @@ Namespace GData
             End Get
         End Property
 
+        ''' <summary>The date in the DataInfo table; the null date when it is empty or the database is closed.</summary>
         Public ReadOnly Property LastUpdateDate As GBasic.GBDate
             Get
-                Throw New NotImplementedException()
+                Dim d As New GBasic.GBDate, rs As GBasic.GMDBResultSet = Nothing, n As Integer
+                If DB IsNot Nothing AndAlso DB.ExecuteQueryWithResult("SELECT LastUpdateDate FROM DataInfo", rs, n) AndAlso n > 0 Then
+                    d.SQLToVB(rs.rdoColumns("LastUpdateDate").Value)
+                Else
+                    d.SetDateTimeNull()
+                End If
+                Return d
             End Get
         End Property
 
