@@ -82,7 +82,7 @@ Public Class TransferTests
         Put(inst.P("Data", "T4 Search", "C1", "a.txt"), "a")
         Put(inst.P("Data", "T4 Search", "C1", "e.txt"), "")
         Put(inst.P("Data", "T4 Search", "C1", "b.dat"), "b")
-        Dim tm = Model("T4SEARCH", "Label=Search" & vbCrLf & "Direction=2" & vbCrLf & "EnableIndirectTransmission=1" & vbCrLf & "UseBitArchive=0",
+        Dim tm = Model("T4SEARCH", "Label=Search" & vbCrLf & "Direction=2" & vbCrLf & "EnableIndirectTransmission=1",
                        "file=""GPATH\T4 Search\<COMPANY>\*.txt"" dest=GSHAREDPATH\T4In")
         Assert.NotNull(tm)
         Assert.Equal("T4SEA", tm.Code)
