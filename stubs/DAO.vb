@@ -32,25 +32,60 @@ Namespace DAO
         Public Name As String
         Public Type As DataTypeEnum
         Public Value As Object
+
+        ''' <summary>The DAO type of an SQLite declared type (Jet and SQL Server names).</summary>
+        Public Shared Function FromDeclared(ByVal declared As String) As DataTypeEnum
+            Dim t As String = If(declared, "").ToUpperInvariant()
+            If t.Contains("LONGTEXT") OrElse t.Contains("MEMO") OrElse t.Contains("NTEXT") Then Return DataTypeEnum.dbMemo
+            If t.Contains("BIT") OrElse t.Contains("BOOL") OrElse t.Contains("YESNO") Then Return DataTypeEnum.dbBoolean
+            If t.Contains("DATE") OrElse t.Contains("TIME") Then Return DataTypeEnum.dbDate
+            If t.Contains("BYTE") OrElse t.Contains("TINYINT") Then Return DataTypeEnum.dbByte
+            If t.Contains("SMALLINT") Then Return DataTypeEnum.dbInteger
+            If t.Contains("BIGINT") Then Return DataTypeEnum.dbBigInt
+            If t.Contains("INT") OrElse t.Contains("LONG") OrElse t.Contains("COUNTER") Then Return DataTypeEnum.dbLong
+            If t.Contains("REAL") OrElse t.Contains("FLOAT") OrElse t.Contains("DOUBLE") Then Return DataTypeEnum.dbDouble
+            If t.Contains("DEC") OrElse t.Contains("NUM") OrElse t.Contains("MONEY") OrElse t.Contains("CURRENCY") Then Return DataTypeEnum.dbDecimal
+            If t.Contains("GUID") OrElse t.Contains("UNIQUEIDENTIFIER") Then Return DataTypeEnum.dbGUID
+            If t.Contains("BLOB") OrElse t.Contains("BINARY") OrElse t.Contains("IMAGE") OrElse t.Contains("OLE") Then Return DataTypeEnum.dbLongBinary
+            Return DataTypeEnum.dbText
+        End Function
     End Class
 
     Public Class Recordset
+        Private ReadOnly mNames As List(Of String)
+        Private ReadOnly mTypes As List(Of DataTypeEnum)
+        Private ReadOnly mRows As List(Of Object())
+        Private mPos As Integer
+
+        Public Sub New(ByVal names As List(Of String), ByVal declaredTypes As List(Of String), ByVal rows As List(Of Object()))
+            mNames = names
+            mTypes = declaredTypes.ConvertAll(Function(t) Field.FromDeclared(t))
+            mRows = rows
+        End Sub
+
+        ''' <summary>The fields of the current row, keyed by name.</summary>
         Public Function Fields() As Collection
-            Throw New NotImplementedException()
+            Dim c As New Collection
+            For i As Integer = 0 To mNames.Count - 1
+                c.Add(New Field With {.Name = mNames(i), .Type = mTypes(i), .Value = If(EOF, DBNull.Value, mRows(mPos)(i))}, mNames(i))
+            Next
+            Return c
         End Function
         Public ReadOnly Property RecordCount As Integer
             Get
-                Throw New NotImplementedException()
+                Return mRows.Count
             End Get
         End Property
         Public ReadOnly Property EOF As Boolean
             Get
-                Throw New NotImplementedException()
+                Return mPos >= mRows.Count
             End Get
         End Property
         Public Sub MoveFirst()
+            mPos = 0
         End Sub
         Public Sub MoveNext()
+            If mPos < mRows.Count Then mPos += 1
         End Sub
         Public Sub Close()
         End Sub
@@ -61,8 +96,17 @@ Namespace DAO
     End Class
 
     Public Class Database
+        Private ReadOnly mDB As GBasic.GMDB
+
+        Public Sub New(ByVal db As GBasic.GMDB)
+            mDB = db
+        End Sub
+
         Public Function TableDefs(ByVal name As String) As TableDef
-            Throw New NotImplementedException()
+            Dim rs As GBasic.GMDBResultSet = Nothing
+            Dim def As New TableDef
+            If mDB.ExecuteQueryWithResultNoNbr("SELECT COUNT(*) FROM " & name, rs) Then def.RecordCount = CInt(rs.Rows(0)(0))
+            Return def
         End Function
     End Class
 

@@ -179,12 +179,42 @@ Namespace GBasic
             End Try
         End Function
 
+        ''' <summary>Zips the files (SharpZipLib), each entry named by its path below baseDir.</summary>
         Public Function ZIPFiles(ByVal baseDir As String, ByVal files As GCollectionString, ByVal destFile As String, ByVal multiVolume As Boolean, ByVal b1 As Boolean, ByVal b2 As Boolean) As Boolean
-            Throw New NotImplementedException()
+            Try
+                Dim root As String = GMDB.LocalPath(baseDir).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+                Using zs As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(GMDB.LocalPath(destFile)))
+                    For Each f As String In files
+                        Dim full As String = GMDB.LocalPath(f)
+                        Dim name As String = If(full.StartsWith(root), full.Substring(root.Length), Path.GetFileName(full))
+                        zs.PutNextEntry(New ICSharpCode.SharpZipLib.Zip.ZipEntry(name.Replace(Path.DirectorySeparatorChar, "/"c)) With {.DateTime = File.GetLastWriteTime(full)})
+                        Using fs As FileStream = File.OpenRead(full) : fs.CopyTo(zs) : End Using
+                    Next
+                End Using
+                Return True
+            Catch ex As Exception
+                [Error].InitWithString(ex.Message, GDeclaration.EErrorLevel.ErrorLevelError, "GGBasic", "ZIPFiles", destFile)
+                Return False
+            End Try
         End Function
 
+        ''' <summary>Extracts the entries matching mask below destRoot, keeping their folders; outDir = destRoot.</summary>
         Public Function UnZIPInTemp(ByVal zipFile As String, ByVal destRoot As String, ByVal mask As String, ByVal b1 As Boolean, ByRef outDir As String, ByVal b2 As Boolean) As Boolean
-            Throw New NotImplementedException()
+            Try
+                Using zf As New ICSharpCode.SharpZipLib.Zip.ZipFile(GMDB.LocalPath(zipFile))
+                    For Each e As ICSharpCode.SharpZipLib.Zip.ZipEntry In zf
+                        If Not e.IsFile OrElse (mask <> "*.*" AndAlso Not Path.GetFileName(e.Name) Like mask) Then Continue For
+                        Dim dest As String = Path.Combine(GMDB.LocalPath(destRoot), e.Name.Replace("/"c, Path.DirectorySeparatorChar))
+                        Directory.CreateDirectory(Path.GetDirectoryName(dest))
+                        Using s As Stream = zf.GetInputStream(e), fs As FileStream = File.Create(dest) : s.CopyTo(fs) : End Using
+                    Next
+                End Using
+                outDir = destRoot
+                Return True
+            Catch ex As Exception
+                [Error].InitWithString(ex.Message, GDeclaration.EErrorLevel.ErrorLevelError, "GGBasic", "UnZIPInTemp", zipFile)
+                Return False
+            End Try
         End Function
     End Class
 
@@ -988,15 +1018,28 @@ Namespace GBasic
         Implements IDisposable
         Public Base As DAO.Database
 
+        Private mDB As GMDB
+
         Public Function Init(ByVal mdbPath As String) As Boolean
-            Throw New NotImplementedException()
+            Dispose()
+            mDB = New GMDB
+            If Not mDB.OpenFile(mdbPath, GDeclaration.EDBDriverType.EDTAccess) Then Return False
+            Base = New DAO.Database(mDB)
+            Return True
         End Function
 
         Public Function ExecuteQueryWithResult(ByVal sql As String, ByRef rs As DAO.Recordset, ByRef count As Integer) As Boolean
-            Throw New NotImplementedException()
+            Dim res As GMDBResultSet = Nothing
+            count = 0
+            If mDB Is Nothing OrElse Not mDB.ExecuteQueryWithResultNoNbr(sql, res) Then Return False
+            rs = New DAO.Recordset(res.Names, res.Types, res.Rows)
+            count = rs.RecordCount
+            Return True
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            If mDB IsNot Nothing Then mDB.Dispose() : mDB = Nothing
+            Base = Nothing
         End Sub
     End Class
 
