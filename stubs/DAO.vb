@@ -34,7 +34,7 @@ Namespace DAO
         Public Value As Object
 
         ''' <summary>The DAO type of an SQLite declared type (Jet and SQL Server names).</summary>
-        Public Shared Function FromDeclared(ByVal declared As String) As DataTypeEnum
+        Friend Shared Function FromDeclared(ByVal declared As String) As DataTypeEnum
             Dim t As String = If(declared, "").ToUpperInvariant()
             If t.Contains("LONGTEXT") OrElse t.Contains("MEMO") OrElse t.Contains("NTEXT") Then Return DataTypeEnum.dbMemo
             If t.Contains("BIT") OrElse t.Contains("BOOL") OrElse t.Contains("YESNO") Then Return DataTypeEnum.dbBoolean
@@ -57,7 +57,7 @@ Namespace DAO
         Private ReadOnly mRows As List(Of Object())
         Private mPos As Integer
 
-        Public Sub New(ByVal names As List(Of String), ByVal declaredTypes As List(Of String), ByVal rows As List(Of Object()))
+        Friend Sub New(ByVal names As List(Of String), ByVal declaredTypes As List(Of String), ByVal rows As List(Of Object()))
             mNames = names
             mTypes = declaredTypes.ConvertAll(Function(t) Field.FromDeclared(t))
             mRows = rows
@@ -98,7 +98,7 @@ Namespace DAO
     Public Class Database
         Private ReadOnly mDB As GBasic.GMDB
 
-        Public Sub New(ByVal db As GBasic.GMDB)
+        Friend Sub New(ByVal db As GBasic.GMDB)
             mDB = db
         End Sub
 

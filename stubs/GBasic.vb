@@ -228,8 +228,10 @@ Namespace GBasic
     End Class
 
     Public Class GSQLConverter
+        ''' <summary>The expression converted to an integer, in the driver's dialect.</summary>
         Public Function GCInt(ByVal baseType As GDeclaration.EDBDriverType, ByVal expr As String) As String
-            Throw New NotImplementedException()
+            If baseType = GDeclaration.EDBDriverType.EDTAccess Then Return "CInt(" & expr & ")"
+            Return "CAST(" & expr & " AS int)"
         End Function
     End Class
 
@@ -699,11 +701,14 @@ Namespace GBasic
 
         ''' <summary>
         ''' The one rewrite: TOP n, SELECT ... INTO t FROM, UPDATE T SET T.c = ... FROM, and the Jet
-        ''' FROM t IN 'file' clause.
+        ''' FROM t IN 'file' clause; LEFT( and RIGHT( calls get quoted names (SQLite reads the bare
+        ''' words as join keywords).
         ''' </summary>
         Public Shared Function ToSQLite(ByVal sql As String, ByRef attach As String) As String
             Dim m As Match
             attach = Nothing
+            ' LEFT(x, n) / RIGHT(x, n) -> "LEFT"(x, n) / "RIGHT"(x, n), the registered functions
+            sql = Regex.Replace(sql, "\b(LEFT|RIGHT)\s*\(", """$1""(", RegexOptions.IgnoreCase)
             ' SELECT TOP n ... -> SELECT ... LIMIT n
             m = Regex.Match(sql, "^\s*SELECT\s+TOP\s+(\d+)\s+", RegexOptions.IgnoreCase)
             If m.Success Then sql = "SELECT " & sql.Substring(m.Length) & " LIMIT " & m.Groups(1).Value

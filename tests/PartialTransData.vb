@@ -26,6 +26,12 @@ Public NotInheritable Class PartialTransData
         "SaleCancel:SCashState_InternalRef SaleInternalRef CCashState_InternalRef CancelInternalRef NumTicket",
         "SErrors:CompanyCode SCashState_InternalRef InternalRef ErrorInternalRef ErrorDate TransactionCode TicketNumber Source PrinterCode PrinterTypeCode PrinterLabel ErrorCode Label",
         "RecycledKeycard:CompanyCode SCashState_InternalRef InternalRef SerialNumber RecycledDate"}
+    Public Shared ReadOnly InvoiceTables() As String = {
+        "Invoice:CompanyCode Code IType Comment ExternalRef CreationDate StartDate EndDate InvoiceDate ValidationDate PaymentDate IrrecoverableDate Status Edit Irrecoverable CurrencyCode SaveSaleAmount DetailAmount SalePayDetailAmount TermPayDetailAmount InvoiceAmount TaxAmount SaleAmount AdjustmentAmount InvoiceAmountTotal PaymentAmountTotal CreditAmount CreditAmountRest ContractDiscount ExtraDiscount EDComment PartialPayment PPComment DetailPresentation TotalsPresentation Rollup MoreInfo PriceGroup Group_CompanyCode Group_Type Group_Code ContractCustomer_CompanyCode ContractCustomer_Code Report InformationAmount TaxInformationAmount Adjustment LimitVoucher IDateMode BAlreadySent",
+        "InvoiceDetail:CompanyCode Invoice_Code Num IDType AccountingDate OperationDate Reference Label Quantity UnitPrice TaxRate Amount Voucher PriceGroup_CompanyCode PriceGroup_Code",
+        "SalePaymentDetail:CompanyCode Invoice_Code Num AccountingDate OperationDate PaymentTypeCode Label Amount Voucher",
+        "InformationDetail:CompanyCode Invoice_Code Num IDType InformationDate Reference Label Quantity UnitPrice TaxRate Amount Voucher Adjustment",
+        "InvoiceVoucher:CompanyCode Invoice_Code Voucher ContractCustomer_CompanyCode ContractCustomer_Code Group_CompanyCode Group_Code"}
     Public Shared ReadOnly VersionTables() As String = {"Geski:VersionNumber", "Ixnorel:VersionNumber"}
     Public Shared ReadOnly OwnerTable() As String = {"OwnerCompany:CompanyCode SeasonCode G7Version"}
 
@@ -87,6 +93,8 @@ Public NotInheritable Class PartialTransData
         CreateDb(inst.P("G7", "modeldb", "GImportExport.mdb"), OwnerTable)
         CreateDb(inst.P("G7", "modeldb", "Gaccount.mdb"), AccountTables)
         WriteJpa(inst.P("G7", "ModelDB", "CGaccount.jpa"), AccountTables)
+        CreateDb(inst.P("G7", "modeldb", "Ginvoicing.mdb"), InvoiceTables)
+        WriteJpa(inst.P("G7", "ModelDB", "CGinvoicing.jpa"), InvoiceTables)
     End Sub
 
     ''' <summary>Points the DSN (an SQL Server DSN, as installed) at another database file.</summary>
