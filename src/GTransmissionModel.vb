@@ -763,7 +763,7 @@ EndError:
                 ' FinishSecureReceive copies from.
                 strLocal = MyGBasic.Temp & "\" & GetMacroPath(LocalPathType) & "\" & strLocal
             Else
-                strLocal = EvalPathTypeLocal(LocalPathType) & strLocal
+                strLocal = EvalPathTypeLocal(LocalPathType) & "\" & strLocal
             End If
 
             Dim bFirst As Boolean

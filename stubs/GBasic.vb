@@ -2,6 +2,7 @@
 ' files, value holders, the DSN registry, databases over SQLite (Mono.Data.Sqlite), logs, file
 ' helpers, zip (SharpZipLib) and FTP (FtpWebRequest). Only the members that GTransmission calls.
 Imports System.IO
+Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
 
@@ -120,8 +121,13 @@ Namespace GBasic
             End Try
         End Function
 
+        ''' <summary>The root must exist; dest (a full path under it) is created when missing.</summary>
         Public Function IsDestinationOK(ByVal root As String, ByVal dest As String) As Boolean
-            Return MakePath(ConcatDirectoryFile(root, dest))
+            If root <> "" AndAlso Not DirIsAccessible(root) Then
+                [Error].InitWithString("Folder not found", GDeclaration.EErrorLevel.ErrorLevelError, "GGBasic", "IsDestinationOK", root)
+                Return False
+            End If
+            Return MakePath(dest)
         End Function
 
         Public Function ConcatDirectoryFile(ByVal dir As String, ByVal file As String) As String
@@ -959,19 +965,43 @@ Namespace GBasic
         End Function
     End Class
 
+    ''' <summary>A folder listing: the files a wildcard pattern matches, in name order.</summary>
     Public Class GDirectory
         Public Root As String = ""
+        Private mFiles As New List(Of String)
+
+        ''' <summary>A Windows-style pattern (* and ?, any case; *.* is every file) as a regex.</summary>
+        Public Shared Function Wildcard(ByVal pattern As String) As Regex
+            If pattern = "*.*" Then pattern = "*"
+            Return New Regex("^" & Regex.Escape(pattern).Replace("\*", ".*").Replace("\?", ".") & "$", RegexOptions.IgnoreCase)
+        End Function
 
         Public Function FindFirstSubDirectory(ByRef name As String) As Boolean
-            Throw New NotImplementedException()
+            If Not Directory.Exists(GMDB.LocalPath(Root)) Then Return False
+            Dim dirs() As String = Directory.GetDirectories(GMDB.LocalPath(Root))
+            If dirs.Length = 0 Then Return False
+            Array.Sort(dirs)
+            name = Path.GetFileName(dirs(0))
+            Return True
         End Function
 
         Public Function FindFirstFile(ByVal pattern As String) As GBasicFile
-            Throw New NotImplementedException()
+            mFiles.Clear()
+            If Directory.Exists(GMDB.LocalPath(Root)) Then
+                Dim re As Regex = Wildcard(pattern)
+                For Each f As String In Directory.GetFiles(GMDB.LocalPath(Root))
+                    If re.IsMatch(Path.GetFileName(f)) Then mFiles.Add(Path.GetFileName(f))
+                Next
+                mFiles.Sort(StringComparer.OrdinalIgnoreCase)
+            End If
+            Return FindNextFile()
         End Function
 
         Public Function FindNextFile() As GBasicFile
-            Throw New NotImplementedException()
+            If mFiles.Count = 0 Then Return Nothing
+            Dim f As New GBasicFile With {.Path = Root.TrimEnd("\"c, "/"c) & "\" & mFiles(0)}
+            mFiles.RemoveAt(0)
+            Return f
         End Function
     End Class
 
@@ -1016,38 +1046,173 @@ Namespace GBasic
         End Function
     End Class
 
+    ''' <summary>FTP sessions over the framework's FtpWebRequest; the host may carry a port ("host:port").</summary>
     Public Class GFTPMgr
+        Private mSessions As New List(Of GFTPSession)
+
+        ''' <summary>Opens a session and checks the login by listing the root.</summary>
         Public Function CreateSession(ByVal host As String, ByVal user As String, ByVal password As String, ByRef session As GFTPSession) As Boolean
-            Throw New NotImplementedException()
+            Dim s As New GFTPSession(host, user, password)
+            If Not s.IsDirectoryExist("\") Then Return False
+            mSessions.Add(s)
+            session = s
+            Return True
         End Function
 
         Public Sub CloseAllSessions()
+            For Each s As GFTPSession In mSessions
+                s.Close()
+            Next
+            mSessions.Clear()
         End Sub
     End Class
 
+    ''' <summary>
+    ''' One FTP login. Remote paths are written with backslashes from the FTP root. Every command is
+    ''' one request (passive, binary); a closed session refuses them.
+    ''' </summary>
     Public Class GFTPSession
-        Public Function SendFile(ByVal local As String, ByVal remote As String) As Boolean
-            Throw New NotImplementedException()
-        End Function
-        Public Function ReceiveFile(ByVal local As String, ByVal remote As String) As Boolean
-            Throw New NotImplementedException()
-        End Function
-        Public Function DeleteFile(ByVal remote As String) As Boolean
-            Throw New NotImplementedException()
-        End Function
-        Public Function IsDirectoryExist(ByVal remote As String) As Boolean
-            Throw New NotImplementedException()
-        End Function
-        Public Function IsDestinationOK(ByVal root As String, ByVal dest As String) As Boolean
-            Throw New NotImplementedException()
-        End Function
-        Public Sub ResetFind()
+        Private mHost, mUser, mPassword As String
+        Private mClosed As Boolean
+        Private mFound As New List(Of Object())
+
+        Public Sub New(ByVal host As String, ByVal user As String, ByVal password As String)
+            mHost = If(host.StartsWith("ftp://", StringComparison.OrdinalIgnoreCase), host.Substring(6), host).TrimEnd("/"c)
+            mUser = user
+            mPassword = password
         End Sub
-        Public Function FindFirstFile(ByVal remotePattern As String, ByRef name As String, ByRef size As Integer, ByRef modified As Date) As Boolean
-            Throw New NotImplementedException()
+
+        Friend Sub Close()
+            mClosed = True
+        End Sub
+
+        Private Function Request(ByVal remote As String, ByVal method As String, Optional ByVal asFolder As Boolean = False) As FtpWebRequest
+            If mClosed Then Throw New InvalidOperationException("FTP session closed")
+            Dim parts As New List(Of String)
+            For Each p As String In remote.Split("\"c, "/"c)
+                If p <> "" Then parts.Add(Uri.EscapeDataString(p))
+            Next
+            Dim req As FtpWebRequest = CType(WebRequest.Create("ftp://" & mHost & "/" & String.Join("/", parts) & If(asFolder AndAlso parts.Count > 0, "/", "")), FtpWebRequest)
+            req.Method = method
+            If mUser <> "" Then req.Credentials = New NetworkCredential(mUser, mPassword)
+            req.UsePassive = True
+            req.UseBinary = True
+            req.KeepAlive = False
+            req.Timeout = 20000
+            Return req
         End Function
+
+        Private Function Fail(ByVal ex As Exception, ByVal method As String, ByVal remote As String) As Boolean
+            GBGlobal.GB.Error.InitWithString(ex.Message, GDeclaration.EErrorLevel.ErrorLevelError, "GFTPSession", method, remote)
+            Return False
+        End Function
+
+        Public Function SendFile(ByVal local As String, ByVal remote As String) As Boolean
+            Try
+                Dim req As FtpWebRequest = Request(remote, WebRequestMethods.Ftp.UploadFile)
+                Using src As Stream = File.OpenRead(GMDB.LocalPath(local)), dst As Stream = req.GetRequestStream()
+                    src.CopyTo(dst)
+                End Using
+                req.GetResponse().Close()
+                Return True
+            Catch ex As Exception
+                Return Fail(ex, "SendFile", remote)
+            End Try
+        End Function
+
+        ''' <summary>The local file is written only once the server has answered.</summary>
+        Public Function ReceiveFile(ByVal local As String, ByVal remote As String) As Boolean
+            Try
+                Using resp As WebResponse = Request(remote, WebRequestMethods.Ftp.DownloadFile).GetResponse(), src As Stream = resp.GetResponseStream(), dst As Stream = File.Create(GMDB.LocalPath(local))
+                    src.CopyTo(dst)
+                End Using
+                Return True
+            Catch ex As Exception
+                Return Fail(ex, "ReceiveFile", remote)
+            End Try
+        End Function
+
+        ''' <summary>True also when the file is already absent.</summary>
+        Public Function DeleteFile(ByVal remote As String) As Boolean
+            Try
+                Request(remote, WebRequestMethods.Ftp.DeleteFile).GetResponse().Close()
+                Return True
+            Catch ex As Exception
+                Dim name As String = ""
+                If Not mClosed AndAlso Not FindFirstFile(remote, name, 0, Nothing) Then Return True
+                ResetFind()
+                Return Fail(ex, "DeleteFile", remote)
+            End Try
+        End Function
+
+        Public Function IsDirectoryExist(ByVal remote As String) As Boolean
+            Try
+                Request(remote, WebRequestMethods.Ftp.ListDirectory, True).GetResponse().Close()
+                Return True
+            Catch ex As Exception
+                Return False
+            End Try
+        End Function
+
+        ''' <summary>Creates each missing folder of dest, a full path from the FTP root.</summary>
+        Public Function IsDestinationOK(ByVal root As String, ByVal dest As String) As Boolean
+            Dim folder As String = ""
+            For Each p As String In dest.Split("\"c, "/"c)
+                If p = "" Then Continue For
+                folder &= "\" & p
+                If IsDirectoryExist(folder) Then Continue For
+                Try
+                    Request(folder, WebRequestMethods.Ftp.MakeDirectory).GetResponse().Close()
+                Catch ex As Exception
+                    Return Fail(ex, "IsDestinationOK", folder)
+                End Try
+            Next
+            Return True
+        End Function
+
+        Public Sub ResetFind()
+            mFound.Clear()
+        End Sub
+
+        ''' <summary>Lists the folder of remotePattern (LIST, Unix format) and keeps the files whose name matches.</summary>
+        Public Function FindFirstFile(ByVal remotePattern As String, ByRef name As String, ByRef size As Integer, ByRef modified As Date) As Boolean
+            mFound.Clear()
+            Dim k As Integer = remotePattern.LastIndexOfAny({"\"c, "/"c})
+            Dim re As Regex = GDirectory.Wildcard(If(remotePattern.Substring(k + 1) = "", "*", remotePattern.Substring(k + 1)))
+            Dim text As String
+            Try
+                Using resp As WebResponse = Request(remotePattern.Substring(0, k + 1), WebRequestMethods.Ftp.ListDirectoryDetails, True).GetResponse(), sr As New StreamReader(resp.GetResponseStream())
+                    text = sr.ReadToEnd()
+                End Using
+            Catch ex As Exception
+                Return False
+            End Try
+            Dim ls As New Regex("^-\S*\s+\d+\s+\S+\s+\S+\s+(\d+)\s+(\w{3}\s+\d+\s+(?:\d+:\d+|\d{4}))\s(.+)$")
+            For Each line As String In text.Replace(vbCr, "").Split(ChrW(10))
+                Dim m As Match = ls.Match(line)
+                If m.Success AndAlso re.IsMatch(m.Groups(3).Value) Then mFound.Add({m.Groups(3).Value, CInt(m.Groups(1).Value), ListDate(m.Groups(2).Value)})
+            Next
+            Return FindNextFile(name, size, modified)
+        End Function
+
         Public Function FindNextFile(ByRef name As String, ByRef size As Integer, ByRef modified As Date) As Boolean
-            Throw New NotImplementedException()
+            If mFound.Count = 0 Then Return False
+            name = CStr(mFound(0)(0))
+            size = CInt(mFound(0)(1))
+            modified = CDate(mFound(0)(2))
+            mFound.RemoveAt(0)
+            Return True
+        End Function
+
+        ''' <summary>"Mar 01 10:20" (this year, or last year when that would be ahead) or "Mar 01  2023".</summary>
+        Private Shared Function ListDate(ByVal s As String) As Date
+            Dim parts() As String = s.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+            If parts(2).Contains(":") Then
+                Dim d As Date = Date.ParseExact(parts(0) & " " & parts(1) & " " & Now.Year & " " & parts(2), "MMM d yyyy H:mm", inv)
+                Return If(d > Now.AddDays(1), d.AddYears(-1), d)
+            End If
+            Return Date.ParseExact(parts(0) & " " & parts(1) & " " & parts(2), "MMM d yyyy", inv)
         End Function
     End Class
 
