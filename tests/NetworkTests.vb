@@ -122,6 +122,35 @@ Public Module NetHelp
         Assert.True(TestInstall.GT.TransNet.SelectDestination(tc, Desk()))
         Return TestInstall.GT.TransNet
     End Function
+    ''' <summary>The #GD archive and manifest of GPATH\<dir>\*.db, made by PrepareIndirect.</summary>
+    Public Function PreparedGD(ByVal dir As String) As GTransmissionModel
+        Inst.GData("DELETE FROM DataInfo")
+        Inst.GData("INSERT INTO DataInfo (LastUpdateDate) VALUES (@p0)", #2024-05-06 07:08:09#)
+        Put(Inst.P("Data"), dir & "\g.db", "gee")
+        Dim m = Model("#GD", "Direction=1", "GPATH\" & dir & "\*.db")
+        Assert.True(m.PrepareIndirect())
+        Return m
+    End Function
+
+    ''' <summary>The remote work folder holds the local archive and manifest, and no .temp file.</summary>
+    Public Sub SameWorktrans(ByVal remote As String)
+        For Each f In {"#GD.g7data", "#GD.g7data.manifest"}
+            Assert.Equal(File.ReadAllBytes(Inst.P("Data", "Worktrans", f)), File.ReadAllBytes(Path.Combine(remote, "Worktrans", f)))
+        Next
+        Assert.Empty(Directory.GetFiles(Path.Combine(remote, "Worktrans"), "*.temp"))
+    End Sub
+
+    ''' <summary>A remote #GD archive (season comment, one entry holding "AB") and its manifest.</summary>
+    Public Sub RemoteGD(ByVal remote As String, ByVal entry As String, ByVal updated As Date)
+        Directory.CreateDirectory(Path.Combine(remote, "Worktrans"))
+        Using zs As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(Path.Combine(remote, "Worktrans", "#GD.g7data")))
+            zs.SetComment(TestInstall.Season)
+            zs.PutNextEntry(New ICSharpCode.SharpZipLib.Zip.ZipEntry(entry))
+            zs.Write({65, 66}, 0, 2)
+        End Using
+        Dim man As New GManifest With {.LastUpdateDate = updated, .SeasonCode = TestInstall.Season}
+        Assert.True(man.Save(Path.Combine(remote, "Worktrans", "#GD.g7data.manifest")))
+    End Sub
 End Module
 
 Public Class NetworkShareTests
@@ -203,6 +232,38 @@ Public Class NetworkShareTests
         Assert.Equal("shared", Text(Inst.P("Shared"), "NQ\Shared.txt"))
         Assert.True(Has(Inst.P("Temp"), "GPATH\NQ\In\q.txt"))
     End Sub
+
+    <Fact>
+    Public Sub SendNetworkIndirectPutsArchiveAndManifestOnTheShare()
+        Dim remote = Share("indirect")
+        Put(remote, "Worktrans\#GD.g7data.manifest", "old")
+        Dim m = PreparedGD("NI")
+        Select_(Config(remote))
+        Assert.True(m.SendNetworkIndirect())
+        SameWorktrans(remote)
+    End Sub
+
+    <Fact>
+    Public Sub CheckReceiveFetchesANewerArchiveOnly()
+        Dim remote = Share("check")
+        Inst.GData("DELETE FROM DataInfo")
+        Inst.GData("INSERT INTO DataInfo (LastUpdateDate) VALUES (@p0)", #2024-01-01 08:00:00#)
+        RemoteGD(remote, "GPATH/NC/c.txt", #2024-02-01 08:00:00#)
+        Dim m = Model("#GD", "Direction=1", "GPATH\NC\*.txt")
+        Select_(Config(remote))
+        Dim local = Inst.P("Data", "Worktrans", "#GD.g7data")
+
+        Assert.Equal(GTransmissionModel.CheckReceiveStatus.Pending, m.CheckReceive())
+        Assert.Equal(File.ReadAllBytes(Path.Combine(remote, "Worktrans", "#GD.g7data")), File.ReadAllBytes(local))
+        Assert.True(File.Exists(local & ".manifest"))
+
+        RemoteGD(remote, "GPATH/NC/c.txt", #2024-01-01 08:00:00#)
+        Assert.Equal(GTransmissionModel.CheckReceiveStatus.NothingToDo, m.CheckReceive())
+        Assert.False(File.Exists(local))
+
+        File.Delete(Path.Combine(remote, "Worktrans", "#GD.g7data.manifest"))
+        Assert.Equal(GTransmissionModel.CheckReceiveStatus.Fail, m.CheckReceive())
+    End Sub
 End Class
 
 Public Class NetworkFtpTests
@@ -256,6 +317,25 @@ Public Class NetworkFtpTests
         Assert.Equal("ex", Text(Inst.P("Data"), "FR\In\x.txt"))
         Assert.Equal("why", Text(Inst.P("Data"), "FR\In\y.txt"))
         Assert.False(Has(Inst.P("Data"), "FR\In\z.dat"))
+    End Sub
+
+    <Fact>
+    Public Sub SendNetworkIndirectPutsArchiveAndManifestOnTheFtpServer()
+        Dim m = PreparedGD("FI")
+        Select_(Ftp())
+        Assert.True(m.SendNetworkIndirect())
+        SameWorktrans(Srv.Folder)
+    End Sub
+
+    <Fact>
+    Public Sub ReceiveNetworkValidatedUnzipsTheFtpArchive()
+        RemoteGD(Srv.Folder, "GPATH/FV/v.txt", #2024-03-01 08:00:00#)
+        Dim m = Model("#GD", "Direction=1;UseValidation=1", "GPATH\FV\*.txt")
+        Select_(Ftp())
+        Assert.True(m.ReceiveNetwork(True))
+        Assert.Equal("AB", Text(Inst.P("Data"), "FV\v.txt"))
+        Assert.False(File.Exists(Inst.P("Data", "Worktrans", "#GD.g7data")))
+        Assert.False(File.Exists(Inst.P("Data", "Worktrans", "#GD.g7data.manifest")))
     End Sub
 End Class
 
