@@ -8,7 +8,7 @@ Imports Xunit
 ''' A Debian server on 127.0.0.1 at a free port, run by /usr/bin/python3 for the tests of one class
 ''' and stopped on Dispose. Args gets {0} = port and {1} = folder.
 ''' </summary>
-Public MustInherit Class LocalServer
+Public MustInherit Class NetworkServer
     Implements IDisposable
     Public ReadOnly Port As Integer
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "gtsrv-" & Guid.NewGuid().ToString("N").Substring(0, 8))
@@ -41,48 +41,49 @@ Public MustInherit Class LocalServer
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not mProc.HasExited Then mProc.Kill()
         mProc.WaitForExit(5000)
+        If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
     End Sub
 End Class
 
-Public Class FtpServer
-    Inherits LocalServer
+Public Class NetworkFtpServer
+    Inherits NetworkServer
     Public Sub New()
         MyBase.New("-m pyftpdlib -i 127.0.0.1 -p {0} -w -d {1} -u desk -P pw", True)
     End Sub
 End Class
 
 ''' <summary>SMTP sink: each message arrives as one file in Folder\new (a maildir).</summary>
-Public Class SmtpServer
-    Inherits LocalServer
+Public Class NetworkSmtpServer
+    Inherits NetworkServer
     Public Sub New()
         MyBase.New("-m aiosmtpd -n -l 127.0.0.1:{0} -c aiosmtpd.handlers.Mailbox {1}", False)
     End Sub
 End Class
 
-Public Module NetHelp
-    Public Function Inst() As TestInstall
+''' <summary>Helpers of the network tests: files, models, configs and remote work folders.</summary>
+Public MustInherit Class NetworkBase
+    Protected Shared Function Inst() As TestInstall
         Return TestInstall.Current
     End Function
 
     ''' <summary>Writes a file (and its folder) under the root.</summary>
-    Public Function Put(ByVal root As String, ByVal rel As String, Optional ByVal text As String = "x") As String
+    Protected Shared Function Put(ByVal root As String, ByVal rel As String, Optional ByVal text As String = "x") As String
         Dim f As String = Path.Combine(root, rel.Replace("\", "/"))
         Directory.CreateDirectory(Path.GetDirectoryName(f))
         File.WriteAllText(f, text)
         Return f
     End Function
 
-    Public Function Has(ByVal root As String, ByVal rel As String) As Boolean
+    Protected Shared Function Has(ByVal root As String, ByVal rel As String) As Boolean
         Return File.Exists(Path.Combine(root, rel.Replace("\", "/")))
     End Function
 
-    Public Function Text(ByVal root As String, ByVal rel As String) As String
+    Protected Shared Function Text(ByVal root As String, ByVal rel As String) As String
         Return File.ReadAllText(Path.Combine(root, rel.Replace("\", "/")))
     End Function
 
     ''' <summary>A model file G7Path\Model\DataTransfer\code.ini, loaded as the host does.</summary>
-    Public Function Model(ByVal code As String, ByVal header As String, ByVal ParamArray files() As String) As GTransmissionModel
-        Dim gt = TestInstall.GT
+    Protected Shared Function Model(ByVal code As String, ByVal header As String, ByVal ParamArray files() As String) As GTransmissionModel
         File.WriteAllText(Inst.P("G7", "Model", "DataTransfer", code & ".ini"),
             "[Header]" & vbLf & "Code=" & code & vbLf & header.Replace(";", vbLf) & vbLf & "[Files]" & vbLf & String.Join(vbLf, files.Select(Function(f) "file=" & f)) & vbLf)
         Dim m = GTransmissionModel.GetTransmissionModelByCode(code, "C1")
@@ -90,7 +91,7 @@ Public Module NetHelp
         Return m
     End Function
 
-    Public Function Config(ByVal networkPath As String, Optional ByVal current As GDeclaration.ECurrentTransmission = GDeclaration.ECurrentTransmission.ECTNetwork,
+    Protected Shared Function Config(ByVal networkPath As String, Optional ByVal current As GDeclaration.ECurrentTransmission = GDeclaration.ECurrentTransmission.ECTNetwork,
                            Optional ByVal ftp As Boolean = False, Optional ByVal password As String = "pw") As GTransmissionConfig
         Dim tc As New GTransmissionConfig
         tc.CompanyCode.Value = "C1"
@@ -102,7 +103,7 @@ Public Module NetHelp
         Return tc
     End Function
 
-    Public Function Desk() As GData.GCashDesk
+    Protected Shared Function Desk() As GData.GCashDesk
         Dim cd As New GData.GCashDesk
         cd.CompanyCode.Value = "C1"
         cd.Code.Value = "01"
@@ -111,19 +112,20 @@ Public Module NetHelp
     End Function
 
     ''' <summary>A fresh folder standing for the remote cash desk's share.</summary>
-    Public Function Share(ByVal name As String) As String
+    Protected Shared Function Share(ByVal name As String) As String
         Dim d As String = Inst.P("Remote", name)
         If Directory.Exists(d) Then Directory.Delete(d, True)
         Directory.CreateDirectory(d)
         Return d
     End Function
 
-    Public Function Select_(ByVal tc As GTransmissionConfig) As GTransNet
+    Protected Shared Function Select_(ByVal tc As GTransmissionConfig) As GTransNet
         Assert.True(TestInstall.GT.TransNet.SelectDestination(tc, Desk()))
         Return TestInstall.GT.TransNet
     End Function
+
     ''' <summary>The #GD archive and manifest of GPATH\<dir>\*.db, made by PrepareIndirect.</summary>
-    Public Function PreparedGD(ByVal dir As String) As GTransmissionModel
+    Protected Shared Function PreparedGD(ByVal dir As String) As GTransmissionModel
         Inst.GData("DELETE FROM DataInfo")
         Inst.GData("INSERT INTO DataInfo (LastUpdateDate) VALUES (@p0)", #2024-05-06 07:08:09#)
         Put(Inst.P("Data"), dir & "\g.db", "gee")
@@ -133,7 +135,7 @@ Public Module NetHelp
     End Function
 
     ''' <summary>The remote work folder holds the local archive and manifest, and no .temp file.</summary>
-    Public Sub SameWorktrans(ByVal remote As String)
+    Protected Shared Sub SameWorktrans(ByVal remote As String)
         For Each f In {"#GD.g7data", "#GD.g7data.manifest"}
             Assert.Equal(File.ReadAllBytes(Inst.P("Data", "Worktrans", f)), File.ReadAllBytes(Path.Combine(remote, "Worktrans", f)))
         Next
@@ -141,7 +143,7 @@ Public Module NetHelp
     End Sub
 
     ''' <summary>A remote #GD archive (season comment, one entry holding "AB") and its manifest.</summary>
-    Public Sub RemoteGD(ByVal remote As String, ByVal entry As String, ByVal updated As Date)
+    Protected Shared Sub RemoteGD(ByVal remote As String, ByVal entry As String, ByVal updated As Date)
         Directory.CreateDirectory(Path.Combine(remote, "Worktrans"))
         Using zs As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(Path.Combine(remote, "Worktrans", "#GD.g7data")))
             zs.SetComment(TestInstall.Season)
@@ -151,9 +153,10 @@ Public Module NetHelp
         Dim man As New GManifest With {.LastUpdateDate = updated, .SeasonCode = TestInstall.Season}
         Assert.True(man.Save(Path.Combine(remote, "Worktrans", "#GD.g7data.manifest")))
     End Sub
-End Module
+End Class
 
 Public Class NetworkShareTests
+    Inherits NetworkBase
 
     <Fact>
     Public Sub TestSeasonReadsTheRemoteSeasonAndRefusesAnother()
@@ -267,10 +270,11 @@ Public Class NetworkShareTests
 End Class
 
 Public Class NetworkFtpTests
-    Implements IClassFixture(Of FtpServer)
-    Private ReadOnly Srv As FtpServer
+    Inherits NetworkBase
+    Implements IClassFixture(Of NetworkFtpServer)
+    Private ReadOnly Srv As NetworkFtpServer
 
-    Public Sub New(ByVal srv As FtpServer)
+    Public Sub New(ByVal srv As NetworkFtpServer)
         Me.Srv = srv
     End Sub
 
@@ -340,10 +344,11 @@ Public Class NetworkFtpTests
 End Class
 
 Public Class NetworkMailTests
-    Implements IClassFixture(Of SmtpServer)
-    Private ReadOnly Srv As SmtpServer
+    Inherits NetworkBase
+    Implements IClassFixture(Of NetworkSmtpServer)
+    Private ReadOnly Srv As NetworkSmtpServer
 
-    Public Sub New(ByVal srv As SmtpServer)
+    Public Sub New(ByVal srv As NetworkSmtpServer)
         Me.Srv = srv
     End Sub
 
