@@ -7,6 +7,7 @@ Imports GTransmission.Tests.PartialTransData
 
 ''' <summary>Accounting partial export (sender) and import (receiver), one install switching databases.</summary>
 Public Class AccountingTransferTests
+    Implements IDisposable
     Private ReadOnly inst As TestInstall = TestInstall.Current
     Private ReadOnly GT As GGTransmission = TestInstall.GT
     Private ReadOnly Sender As String
@@ -126,4 +127,8 @@ Public Class AccountingTransferTests
     Private Shared Function Sql(ByVal db As String, ByVal statement As String) As Object
         Return TestInstall.Sql(db, statement)
     End Function
+    ''' <summary>The import's WorkTrans differs from Worktrans only by case; removed so that it is one folder again.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(inst.P("Data", "WorkTrans"), True)
+    End Sub
 End Class

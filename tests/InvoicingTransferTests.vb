@@ -7,6 +7,7 @@ Imports GTransmission.Tests.PartialTransData
 
 ''' <summary>Invoicing partial export (sender) and import (receiver), one install switching databases.</summary>
 Public Class InvoicingTransferTests
+    Implements IDisposable
     Private ReadOnly inst As TestInstall = TestInstall.Current
     Private ReadOnly GT As GGTransmission = TestInstall.GT
     Private ReadOnly SendGI, SendGA, RecvGI, RecvGA As String
@@ -108,5 +109,9 @@ Public Class InvoicingTransferTests
         Assert.True(GT.BasicZipImportExport("", inst.P("Drive", "GIExp009.zip"), False))
         Assert.Equal(EFunctionReturn.EFRWrongSeasonCode, GT.ImportBaseInInvoicing(ETransMode.ETModeDisk, C1, abortFile))
         Assert.EndsWith("GIExp009.zip", abortFile)
+    End Sub
+    ''' <summary>The import's WorkTrans differs from Worktrans only by case; removed so that it is one folder again.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(inst.P("Data", "WorkTrans"), True)
     End Sub
 End Class
