@@ -120,8 +120,9 @@ Namespace GBasic
             End Try
         End Function
 
+        ''' <summary>The callers pass the full destination: the root must be there, the folder is made.</summary>
         Public Function IsDestinationOK(ByVal root As String, ByVal dest As String) As Boolean
-            Return MakePath(ConcatDirectoryFile(root, dest))
+            Return DirIsAccessible(root) AndAlso MakePath(dest)
         End Function
 
         Public Function ConcatDirectoryFile(ByVal dir As String, ByVal file As String) As String
@@ -966,12 +967,22 @@ Namespace GBasic
             Throw New NotImplementedException()
         End Function
 
+        Private mFound As Queue(Of String)
+
+        ''' <summary>The first file of Root that matches the pattern, or Nothing.</summary>
         Public Function FindFirstFile(ByVal pattern As String) As GBasicFile
-            Throw New NotImplementedException()
+            Dim dir As String = GMDB.LocalPath(Root)
+            If Directory.Exists(dir) Then
+                mFound = New Queue(Of String)(Directory.GetFiles(dir, pattern))
+            Else
+                mFound = New Queue(Of String)
+            End If
+            Return FindNextFile()
         End Function
 
         Public Function FindNextFile() As GBasicFile
-            Throw New NotImplementedException()
+            If mFound Is Nothing OrElse mFound.Count = 0 Then Return Nothing
+            Return New GBasicFile With {.Path = mFound.Dequeue()}
         End Function
     End Class
 
@@ -988,8 +999,20 @@ Namespace GBasic
         Implements IDisposable
         Public Base As DAO.Database
 
+        ''' <summary>True when the file opens as a database; an empty or foreign file gives False.</summary>
         Public Function Init(ByVal mdbPath As String) As Boolean
-            Throw New NotImplementedException()
+            Dim p As String = GMDB.LocalPath(mdbPath)
+            Try
+                If Not File.Exists(p) OrElse New FileInfo(p).Length = 0 Then Return False
+                Using cn As New SqliteConnection("Data Source=" & p & ";Pooling=False;FailIfMissing=True")
+                    cn.Open()
+                    Using cmd As New SqliteCommand("SELECT COUNT(*) FROM sqlite_master", cn) : cmd.ExecuteScalar() : End Using
+                End Using
+                Return True
+            Catch ex As Exception
+                GBGlobal.GB.Error.InitWithString(ex.Message, GDeclaration.EErrorLevel.ErrorLevelError, "GMDBDAO", "Init", mdbPath)
+                Return False
+            End Try
         End Function
 
         Public Function ExecuteQueryWithResult(ByVal sql As String, ByRef rs As DAO.Recordset, ByRef count As Integer) As Boolean
