@@ -117,6 +117,30 @@ Public Class CashStateTests
     End Sub
 
     <Fact>
+    Public Sub MailRouteSendsTheZipAsAnAttachmentAndDeletesIt()
+        Dim coll = Shifts("ML")
+        Dim mailDir As String = inst.P("MailML")
+        Dim savedPort As Integer = GT.ConfigMail.SmtpPort
+        Using smtp As New LocalServer("aiosmtpd", "-n -l 127.0.0.1:{0} -c aiosmtpd.handlers.Mailbox " & mailDir)
+            GT.ConfigMail.SmtpPort = smtp.Port
+            Try
+                Dim TC = Config("ML", GDeclaration.ECurrentTransmission.ECTMail, "central@example.test")
+                Assert.True(GT.CopyCashState(TC, coll, Str("D1"), True))
+            Finally
+                GT.ConfigMail.SmtpPort = savedPort
+            End Try
+        End Using
+
+        Dim mail As String = File.ReadAllText(Directory.GetFiles(Path.Combine(mailDir, "new")).Single())
+        Assert.Contains("To: central@example.test", mail)
+        Dim m = Text.RegularExpressions.Regex.Match(mail, "filename=""?(ML-D1-CashState-\d{14}\.g7data)""?[^\n]*\n(?:[^\n]+\n)*\r?\n([A-Za-z0-9+/=\r\n]+)")
+        Assert.True(m.Success, mail)
+        Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), m.Groups(1).Value)))
+        AssertZip("ML", Convert.FromBase64String(m.Groups(2).Value.Replace(vbCr, "").Replace(vbLf, "")))
+        AssertTaken("ML")
+    End Sub
+
+    <Fact>
     Public Sub DiskRouteZipsTheShiftsToTheDrive()
         Dim coll = Shifts("DK")
 
@@ -128,4 +152,37 @@ Public Class CashStateTests
         AssertZip("DK", File.ReadAllBytes(zips(0)))
         AssertTaken("DK")
     End Sub
+
+    ''' <summary>A Debian Python server module on 127.0.0.1 and a free port, stopped on Dispose.</summary>
+    Private Class LocalServer
+        Implements IDisposable
+        Public ReadOnly Port As Integer
+        Private ReadOnly proc As Process
+
+        Public Sub New(ByVal pythonModule As String, ByVal argsFormat As String)
+            Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            l.Start()
+            Port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+            l.Stop()
+            proc = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m " & pythonModule & " " & String.Format(argsFormat, Port)) With {
+                .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+            Dim until As Date = Now.AddSeconds(15)
+            Do
+                Try
+                    Using c As New Net.Sockets.TcpClient("127.0.0.1", Port)
+                        Exit Do
+                    End Using
+                Catch ex As Net.Sockets.SocketException
+                    If Now > until OrElse proc.HasExited Then Dispose() : Throw New Exception(pythonModule & " did not start")
+                    Threading.Thread.Sleep(100)
+                End Try
+            Loop
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Not proc.HasExited Then proc.Kill()
+            proc.WaitForExit(5000)
+            proc.Dispose()
+        End Sub
+    End Class
 End Class
