@@ -95,7 +95,7 @@ Public Class CashStateTests
         Assert.True(GT.CopyCashState(TC, coll, Str("D1"), True))
 
         For pos As Integer = 1 To 2
-            Assert.Equal(File.ReadAllBytes(ShiftFile(inst.P("Data"), "SH", pos)).Length, File.ReadAllBytes(ShiftFile(remote, "SH", pos)).Length)
+            Assert.Equal(Ref("SH", pos), TestInstall.Sql(ShiftFile(remote, "SH", pos), "SELECT InternalRef FROM CashState"))
         Next
         AssertTaken("SH")
     End Sub
@@ -114,6 +114,34 @@ Public Class CashStateTests
         Assert.Equal(0L, TestInstall.Sql(ShiftFile(remote, "AX", 1), "SELECT COUNT(*) FROM RemoteCopy"))
         Assert.Equal(Ref("AX", 2), TestInstall.Sql(ShiftFile(remote, "AX", 2), "SELECT InternalRef FROM CashState"))
         AssertTaken("AX")
+    End Sub
+
+    <Fact>
+    Public Sub FtpRouteSendsEachShiftToTheSameFolderOnTheServer()
+        Dim coll = Shifts("FT")
+        Dim ftpRoot As String = inst.P("RemoteFT")
+        Directory.CreateDirectory(ftpRoot)
+        Using ftp As New LocalServer("pyftpdlib", "-i 127.0.0.1 -p {0} -w -d " & ftpRoot & " -u desk -P secret")
+            Dim TC As New GTransmissionConfig
+            TC.CompanyCode.Value = "FT"
+            TC.CashDeskCode.Value = "CEN"
+            TC.Current = GDeclaration.ECurrentTransmission.ECTNetwork
+            TC.UseFTP.Value = True
+            TC.NetworkPath.Value = "127.0.0.1:" & ftp.Port
+            TC.UserModem.Value = "desk"
+            TC.Password.Value = "secret"
+            Assert.True(GT.TransNet.SelectDestination(TC, Desk("FT")))
+            Try
+                Assert.True(GT.CopyCashState(TC, coll, Str("D1"), True))
+            Finally
+                GT.TransNet.CloseSession()
+            End Try
+        End Using
+
+        For pos As Integer = 1 To 2
+            Assert.Equal(Ref("FT", pos), TestInstall.Sql(ShiftFile(ftpRoot, "FT", pos), "SELECT InternalRef FROM CashState"))
+        Next
+        AssertTaken("FT")
     End Sub
 
     <Fact>
