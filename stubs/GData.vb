@@ -1,8 +1,6 @@
 ' Stand-in for the suite's GData library (general data, not available here): the GData database
 ' named by [Database] GData in the settings file, opened by DSN. Tables: CashDesk, Transmission,
 ' Company (FTP settings), DataInfo (LastUpdateDate) and Currency (Rank 1 main, 2 second).
-Imports Mono.Data.Sqlite
-
 Namespace GData
 
     Public Class GDeclaration
@@ -53,9 +51,13 @@ Namespace GData
             End Get
         End Property
 
+        ''' <summary>DataInfo.LastUpdateDate; the null date when there is none.</summary>
         Public ReadOnly Property LastUpdateDate As GBasic.GBDate
             Get
-                Throw New NotImplementedException()
+                Dim d As New GBasic.GBDate
+                Dim rs As GBasic.GMDBResultSet = Query("SELECT LastUpdateDate FROM DataInfo")
+                If rs IsNot Nothing AndAlso Not rs.EOF Then d.SQLToVB(rs.rdoColumns("LastUpdateDate").Value) Else d.SetDateTimeNull()
+                Return d
             End Get
         End Property
 
@@ -71,43 +73,38 @@ Namespace GData
             End Get
         End Property
 
-        ''' <summary>The stand-in's own reads: parameters @p0, @p1, ... on the GData file.</summary>
-        Friend Function Query(ByVal sql As String, ByRef rs As GBasic.GMDBResultSet, ByVal ParamArray args() As Object) As Boolean
-            Try
-                Using cn As New SqliteConnection("Data Source=" & GBasic.GMDB.LocalPath(DB.FileName) & ";Pooling=False;FailIfMissing=True")
-                    cn.Open()
-                    Using cmd As New SqliteCommand(sql, cn)
-                        For i As Integer = 0 To args.Length - 1
-                            cmd.Parameters.AddWithValue("@p" & i, args(i))
-                        Next
-                        Using rd As SqliteDataReader = cmd.ExecuteReader()
-                            rs = New GBasic.GMDBResultSet(rd)
-                        End Using
-                    End Using
-                End Using
-                Return True
-            Catch ex As Exception
-                GBasic.GBGlobal.GB.Error.InitWithString(ex.Message, GBasic.GDeclaration.EErrorLevel.ErrorLevelError, "GGData", "Query", sql)
-                Return False
-            End Try
-        End Function
-
         Private Function CurrencyOfRank(ByVal rank As Integer) As String
-            Dim rs As GBasic.GMDBResultSet = Nothing
-            If Not Query("SELECT Code FROM Currency WHERE Rank = @p0", rs, rank) OrElse rs.EOF Then Return ""
+            Dim rs As GBasic.GMDBResultSet = Query("SELECT Code FROM Currency WHERE Rank = @p0", rank)
+            If rs Is Nothing OrElse rs.EOF Then Return ""
             Return CStr(rs.rdoColumns("Code").Value)
         End Function
 
         Public Function FindCashDesk(ByVal companyCode As GBasic.GBString, ByVal cashDeskCode As GBasic.GBString, ByRef cd As GCashDesk) As Boolean
-            Dim rs As GBasic.GMDBResultSet = Nothing
-            If Not Query("SELECT CompanyCode, Code, Label, NetworkPath, UseFtp FROM CashDesk WHERE CompanyCode = @p0 AND Code = @p1", rs, companyCode.Value, cashDeskCode.Value) OrElse rs.EOF Then Return False
+            Dim rs As GBasic.GMDBResultSet = Query("SELECT CompanyCode, Code, Label, NetworkPath, UseFtp FROM CashDesk WHERE CompanyCode = @p0 AND Code = @p1", companyCode.Value, cashDeskCode.Value)
+            If rs Is Nothing OrElse rs.EOF Then Return False
             If cd Is Nothing Then cd = New GCashDesk
-            cd.CompanyCode.SQLToVB(rs.rdoColumns("CompanyCode").Value)
-            cd.Code.SQLToVB(rs.rdoColumns("Code").Value)
-            cd.Label.SQLToVB(rs.rdoColumns("Label").Value)
-            cd.NetworkPath.SQLToVB(rs.rdoColumns("NetworkPath").Value)
-            cd.UseFtp = CBool(rs.rdoColumns("UseFtp").Value)
+            cd.Fill(rs)
             Return True
+        End Function
+
+        ''' <summary>The stand-in's own reads: one statement with parameters @p0, @p1, ... on the GData file; Nothing on error.</summary>
+        Friend Function Query(ByVal sql As String, ByVal ParamArray args() As Object) As GBasic.GMDBResultSet
+            Try
+                Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & GBasic.GMDB.LocalPath(DB.FileName) & ";Pooling=False")
+                    cn.Open()
+                    Using cmd As New Mono.Data.Sqlite.SqliteCommand(sql, cn)
+                        For i As Integer = 0 To args.Length - 1
+                            cmd.Parameters.AddWithValue("@p" & i, args(i))
+                        Next
+                        Using rd As Mono.Data.Sqlite.SqliteDataReader = cmd.ExecuteReader()
+                            Return New GBasic.GMDBResultSet(rd)
+                        End Using
+                    End Using
+                End Using
+            Catch ex As Exception
+                GBasic.GBGlobal.GB.Error.InitWithString(ex.Message, GBasic.GDeclaration.EErrorLevel.ErrorLevelError, "GGData", "Query", sql)
+                Return Nothing
+            End Try
         End Function
     End Class
 
@@ -118,15 +115,24 @@ Namespace GData
         Public NetworkPath As New GBasic.GBString
         Public UseFtp As Boolean
 
-        ''' <summary>The cash desk that the Transmission row of this direction names as master.</summary>
+        ''' <summary>The master named by this cash desk's Transmission row for the direction.</summary>
         Public Function FindMaster(ByRef master As GCashDesk, ByVal direction As GDeclaration.ETransmissionDirection) As Boolean
-            Dim rs As GBasic.GMDBResultSet = Nothing
-            If Not GDGlobal.GD.Query("SELECT Master_CompanyCode, Master_Code FROM Transmission WHERE CompanyCode = @p0 AND Code = @p1 AND TFunction = @p2", rs, CompanyCode.Value, Code.Value, CInt(direction)) OrElse rs.EOF Then Return False
-            Dim mc As New GBasic.GBString, mk As New GBasic.GBString
-            mc.SQLToVB(rs.rdoColumns("Master_CompanyCode").Value)
-            mk.SQLToVB(rs.rdoColumns("Master_Code").Value)
-            Return GDGlobal.GD.FindCashDesk(mc, mk, master)
+            Dim rs As GBasic.GMDBResultSet = GDGlobal.GD.Query("SELECT Master_CompanyCode, Master_Code FROM Transmission WHERE CompanyCode = @p0 AND Code = @p1 AND TFunction = @p2", CompanyCode.Value, Code.Value, CInt(direction))
+            If rs Is Nothing OrElse rs.EOF Then Return False
+            If master Is Nothing Then master = New GCashDesk
+            master.CompanyCode.SQLToVB(rs.rdoColumns("Master_CompanyCode").Value)
+            master.Code.SQLToVB(rs.rdoColumns("Master_Code").Value)
+            GDGlobal.GD.FindCashDesk(master.CompanyCode, master.Code, master)
+            Return True
         End Function
+
+        Friend Sub Fill(ByVal rs As GBasic.GMDBResultSet)
+            CompanyCode.SQLToVB(rs.rdoColumns("CompanyCode").Value)
+            Code.SQLToVB(rs.rdoColumns("Code").Value)
+            Label.SQLToVB(rs.rdoColumns("Label").Value)
+            NetworkPath.SQLToVB(rs.rdoColumns("NetworkPath").Value)
+            UseFtp = CBool(rs.rdoColumns("UseFtp").Value)
+        End Sub
     End Class
 
     Public Class GCompany
@@ -137,16 +143,32 @@ Namespace GData
     End Class
 
     Public Class GDataProxy
+        ''' <summary>The cash desk's row, or Nothing.</summary>
         Public Shared Function GetCashDesk(ByVal companyCode As GBasic.GBString, ByVal cashDeskCode As GBasic.GBString) As GCashDesk
-            Throw New NotImplementedException()
+            Dim cd As GCashDesk = Nothing
+            If GDGlobal.GD.FindCashDesk(companyCode, cashDeskCode, cd) Then Return cd
+            Return Nothing
         End Function
 
+        ''' <summary>The company's FTP settings, or Nothing.</summary>
         Public Shared Function GetCompany(ByVal companyCode As GBasic.GBString) As GCompany
-            Throw New NotImplementedException()
+            Dim rs As GBasic.GMDBResultSet = GDGlobal.GD.Query("SELECT FtpEnabled, FtpHost, FtpUser, FtpPassword FROM Company WHERE Code = @p0", companyCode.Value)
+            If rs Is Nothing OrElse rs.EOF Then Return Nothing
+            Dim c As New GCompany
+            c.FtpEnabled = CBool(rs.rdoColumns("FtpEnabled").Value)
+            c.FtpHost = If(IsDBNull(rs.rdoColumns("FtpHost").Value), "", CStr(rs.rdoColumns("FtpHost").Value))
+            c.FtpUser = If(IsDBNull(rs.rdoColumns("FtpUser").Value), "", CStr(rs.rdoColumns("FtpUser").Value))
+            c.FtpPassword = If(IsDBNull(rs.rdoColumns("FtpPassword").Value), "", CStr(rs.rdoColumns("FtpPassword").Value))
+            Return c
         End Function
 
+        ''' <summary>The company's cash desk flagged Central, or Nothing.</summary>
         Public Shared Function GetCentral(ByVal companyCode As String) As GCashDesk
-            Throw New NotImplementedException()
+            Dim rs As GBasic.GMDBResultSet = GDGlobal.GD.Query("SELECT CompanyCode, Code, Label, NetworkPath, UseFtp FROM CashDesk WHERE CompanyCode = @p0 AND Central = 1", companyCode)
+            If rs Is Nothing OrElse rs.EOF Then Return Nothing
+            Dim cd As New GCashDesk
+            cd.Fill(rs)
+            Return cd
         End Function
 
         Public Shared Function ExecuteQueryWithResult(ByVal sql As String, ByRef rs As GBasic.GMDBResultSet, ByRef count As Integer) As Boolean
