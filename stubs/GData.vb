@@ -51,12 +51,15 @@ Namespace GData
             End Get
         End Property
 
-        ''' <summary>DataInfo.LastUpdateDate; the null date when there is none.</summary>
+        ''' <summary>The date in the DataInfo table; the null date when it is empty or the database is closed.</summary>
         Public ReadOnly Property LastUpdateDate As GBasic.GBDate
             Get
-                Dim d As New GBasic.GBDate
-                Dim rs As GBasic.GMDBResultSet = Query("SELECT LastUpdateDate FROM DataInfo")
-                If rs IsNot Nothing AndAlso Not rs.EOF Then d.SQLToVB(rs.rdoColumns("LastUpdateDate").Value) Else d.SetDateTimeNull()
+                Dim d As New GBasic.GBDate, rs As GBasic.GMDBResultSet = Nothing, n As Integer
+                If DB IsNot Nothing AndAlso DB.ExecuteQueryWithResult("SELECT LastUpdateDate FROM DataInfo", rs, n) AndAlso n > 0 Then
+                    d.SQLToVB(rs.rdoColumns("LastUpdateDate").Value)
+                Else
+                    d.SetDateTimeNull()
+                End If
                 Return d
             End Get
         End Property

@@ -50,12 +50,16 @@ Public Class CashStateTests
         Return cd
     End Function
 
-    Private Function Config(ByVal company As String, ByVal current As GDeclaration.ECurrentTransmission, ByVal networkPath As String) As GTransmissionConfig
+    ''' <summary>The config of the destination CEN, selected in GT.TransNet; with ftpUser, over FTP.</summary>
+    Private Function Config(ByVal company As String, ByVal current As GDeclaration.ECurrentTransmission, ByVal networkPath As String, Optional ByVal ftpUser As String = "") As GTransmissionConfig
         Dim TC As New GTransmissionConfig
         TC.CompanyCode.Value = company
         TC.CashDeskCode.Value = "CEN"
         TC.Current = current
         TC.NetworkPath.Value = networkPath
+        TC.UseFTP.Value = ftpUser <> ""
+        TC.UserModem.Value = ftpUser
+        TC.Password.Value = If(ftpUser <> "", "pw", "")
         Assert.True(GT.TransNet.SelectDestination(TC, Desk(company)))
         Return TC
     End Function
@@ -119,37 +123,26 @@ Public Class CashStateTests
     <Fact>
     Public Sub FtpRouteSendsEachShiftToTheSameFolderOnTheServer()
         Dim coll = Shifts("FT")
-        Dim ftpRoot As String = inst.P("RemoteFT")
-        Directory.CreateDirectory(ftpRoot)
-        Using ftp As New LocalServer("pyftpdlib", "-i 127.0.0.1 -p {0} -w -d " & ftpRoot & " -u desk -P secret")
-            Dim TC As New GTransmissionConfig
-            TC.CompanyCode.Value = "FT"
-            TC.CashDeskCode.Value = "CEN"
-            TC.Current = GDeclaration.ECurrentTransmission.ECTNetwork
-            TC.UseFTP.Value = True
-            TC.NetworkPath.Value = "127.0.0.1:" & ftp.Port
-            TC.UserModem.Value = "desk"
-            TC.Password.Value = "secret"
-            Assert.True(GT.TransNet.SelectDestination(TC, Desk("FT")))
+        Using ftp As New NetworkFtpServer
+            Dim TC = Config("FT", GDeclaration.ECurrentTransmission.ECTNetwork, "127.0.0.1:" & ftp.Port, "desk")
             Try
                 Assert.True(GT.CopyCashState(TC, coll, Str("D1"), True))
             Finally
                 GT.TransNet.CloseSession()
             End Try
+            For pos As Integer = 1 To 2
+                Assert.Equal(Ref("FT", pos), TestInstall.Sql(ShiftFile(ftp.Folder, "FT", pos), "SELECT InternalRef FROM CashState"))
+            Next
         End Using
-
-        For pos As Integer = 1 To 2
-            Assert.Equal(Ref("FT", pos), TestInstall.Sql(ShiftFile(ftpRoot, "FT", pos), "SELECT InternalRef FROM CashState"))
-        Next
         AssertTaken("FT")
     End Sub
 
     <Fact>
     Public Sub MailRouteSendsTheZipAsAnAttachmentAndDeletesIt()
         Dim coll = Shifts("ML")
-        Dim mailDir As String = inst.P("MailML")
         Dim savedPort As Integer = GT.ConfigMail.SmtpPort
-        Using smtp As New LocalServer("aiosmtpd", "-n -l 127.0.0.1:{0} -c aiosmtpd.handlers.Mailbox " & mailDir)
+        Dim mail As String
+        Using smtp As New NetworkSmtpServer
             GT.ConfigMail.SmtpPort = smtp.Port
             Try
                 Dim TC = Config("ML", GDeclaration.ECurrentTransmission.ECTMail, "central@example.test")
@@ -157,9 +150,9 @@ Public Class CashStateTests
             Finally
                 GT.ConfigMail.SmtpPort = savedPort
             End Try
+            mail = File.ReadAllText(Directory.GetFiles(Path.Combine(smtp.Folder, "new")).Single())
         End Using
 
-        Dim mail As String = File.ReadAllText(Directory.GetFiles(Path.Combine(mailDir, "new")).Single())
         Assert.Contains("To: central@example.test", mail)
         Dim m = Text.RegularExpressions.Regex.Match(mail, "filename=""?(ML-D1-CashState-\d{14}\.g7data)""?[^\n]*\n(?:[^\n]+\n)*\r?\n([A-Za-z0-9+/=\r\n]+)")
         Assert.True(m.Success, mail)
@@ -181,36 +174,4 @@ Public Class CashStateTests
         AssertTaken("DK")
     End Sub
 
-    ''' <summary>A Debian Python server module on 127.0.0.1 and a free port, stopped on Dispose.</summary>
-    Private Class LocalServer
-        Implements IDisposable
-        Public ReadOnly Port As Integer
-        Private ReadOnly proc As Process
-
-        Public Sub New(ByVal pythonModule As String, ByVal argsFormat As String)
-            Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-            l.Start()
-            Port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-            l.Stop()
-            proc = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m " & pythonModule & " " & String.Format(argsFormat, Port)) With {
-                .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
-            Dim until As Date = Now.AddSeconds(15)
-            Do
-                Try
-                    Using c As New Net.Sockets.TcpClient("127.0.0.1", Port)
-                        Exit Do
-                    End Using
-                Catch ex As Net.Sockets.SocketException
-                    If Now > until OrElse proc.HasExited Then Dispose() : Throw New Exception(pythonModule & " did not start")
-                    Threading.Thread.Sleep(100)
-                End Try
-            Loop
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If Not proc.HasExited Then proc.Kill()
-            proc.WaitForExit(5000)
-            proc.Dispose()
-        End Sub
-    End Class
 End Class
