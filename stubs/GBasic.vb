@@ -1055,10 +1055,13 @@ Namespace GBasic
 
         Private mDB As GMDB
 
+        ''' <summary>True when the file opens as a database; an empty or foreign file gives False.</summary>
         Public Function Init(ByVal mdbPath As String) As Boolean
+            Dim rs As GMDBResultSet = Nothing
             Dispose()
+            If Not File.Exists(GMDB.LocalPath(mdbPath)) OrElse New FileInfo(GMDB.LocalPath(mdbPath)).Length = 0 Then Return False
             mDB = New GMDB
-            If Not mDB.OpenFile(mdbPath, GDeclaration.EDBDriverType.EDTAccess) Then Return False
+            If Not mDB.OpenFile(mdbPath, GDeclaration.EDBDriverType.EDTAccess) OrElse Not mDB.ExecuteQueryWithResultNoNbr("SELECT COUNT(*) FROM sqlite_master", rs) Then Dispose() : Return False
             Base = New DAO.Database(mDB)
             Return True
         End Function

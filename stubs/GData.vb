@@ -1,6 +1,6 @@
 ' Stand-in for the suite's GData library (general data, not available here): the GData database
 ' named by [Database] GData in the settings file, opened by DSN. Tables: CashDesk, Transmission,
-' Company (FTP settings) and DataInfo (LastUpdateDate).
+' Company (FTP settings), DataInfo (LastUpdateDate) and Currency (Rank 1 main, 2 second).
 Namespace GData
 
     Public Class GDeclaration
@@ -28,8 +28,6 @@ Namespace GData
 
     Public Class GGData
         Friend DB As GBasic.GMDB
-        Public MainCurrency As String = ""
-        Public SecondCurrency As String = ""
 
         Public Function Init() As Boolean
             Return ConnectDB()
@@ -62,6 +60,24 @@ Namespace GData
                 Return d
             End Get
         End Property
+
+        Public ReadOnly Property MainCurrency As String
+            Get
+                Return CurrencyOfRank(1)
+            End Get
+        End Property
+
+        Public ReadOnly Property SecondCurrency As String
+            Get
+                Return CurrencyOfRank(2)
+            End Get
+        End Property
+
+        Private Function CurrencyOfRank(ByVal rank As Integer) As String
+            Dim rs As GBasic.GMDBResultSet = Query("SELECT Code FROM Currency WHERE Rank = @p0", rank)
+            If rs Is Nothing OrElse rs.EOF Then Return ""
+            Return CStr(rs.rdoColumns("Code").Value)
+        End Function
 
         Public Function FindCashDesk(ByVal companyCode As GBasic.GBString, ByVal cashDeskCode As GBasic.GBString, ByRef cd As GCashDesk) As Boolean
             Dim rs As GBasic.GMDBResultSet = Query("SELECT CompanyCode, Code, Label, NetworkPath, UseFtp FROM CashDesk WHERE CompanyCode = @p0 AND Code = @p1", companyCode.Value, cashDeskCode.Value)
