@@ -394,6 +394,8 @@ Public Class GMTransmission
         SQLQuery = SQLQuery & ", CashDeskModelCode = " & AccountState.CashDeskModelCode.VBtoSQL
         SQLQuery = SQLQuery & ", PositionNumber = " & CStr(AccountState.PositionNumber)
         SQLQuery = SQLQuery & ", AccountingDate = " & AccountState.AccountingDate.DateTimeVBtoSQL(MDB.BaseType)
+        SQLQuery = SQLQuery & ", TCashDeskCode = " & AccountState.TCashDeskCode.VBtoSQL
+        SQLQuery = SQLQuery & ", TransmissionDate = " & AccountState.TransmissionDate.DateTimeVBtoSQL(MDB.BaseType)
         SQLQuery = SQLQuery & ", Rub = " & AccountState.Rub.VBtoSQL(MDB.BaseType)
         SQLQuery = SQLQuery & " WHERE CompanyCode=" & AccountState.CompanyCode.VBtoSQL
         SQLQuery = SQLQuery & " AND InternalRef=" & AccountState.InternalRef.VBtoSQL

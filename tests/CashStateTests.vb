@@ -95,6 +95,8 @@ Public Class CashStateTests
         Dim remote As String = inst.P("RemoteSH")
         Directory.CreateDirectory(remote)
         Dim TC = Config("SH", GDeclaration.ECurrentTransmission.ECTNetwork, remote)
+        ' The second shift already has its AccountState row, which is updated.
+        inst.Trans("INSERT INTO AccountState (CompanyCode, InternalRef, PositionNumber, AccountingDate, TCashDeskCode, TransmissionDate) VALUES ('SH', @p0, 2, '2024-03-01 00:00:00', 'OLD', '2020-01-01 00:00:00')", Ref("SH", 2))
 
         Assert.True(GT.CopyCashState(TC, coll, Str("D1"), True))
 
