@@ -20,8 +20,8 @@ Public Class AccountingTransferTests
         ClearFolder(inst.P("Drive"))
         Sender = inst.P("Data", "ga-sender.db")
         Receiver = inst.P("Data", "ga-receiver.db")
-        CreateDb(Sender, AccountTables, VersionTables)
-        CreateDb(Receiver, AccountTables, VersionTables)
+        CreateDb(Sender, AccountSchema)
+        CreateDb(Receiver, AccountSchema)
         Row(Sender, "Geski", "VersionNumber", "7.1 ")
         Row(Receiver, "Geski", "VersionNumber", "7.1")
         inst.Trans("DELETE FROM PartialTransDate")
@@ -109,7 +109,7 @@ Public Class AccountingTransferTests
 
         ' An archive of another company.
         Dim xfer = inst.P("G7", "Model", "PartialDataTransfer", "GImportExport.mdb")
-        CreateDb(xfer, OwnerTable)
+        CreateDb(xfer, TransferSchema)
         Row(xfer, "OwnerCompany", "CompanyCode", "C2", "SeasonCode", TestInstall.Season, "G7Version", "7.1")
         Dim zip = inst.P("Drive", "GAExp009.zip")
         Assert.True(GT.BasicZipImportExport("", zip, False))

@@ -20,10 +20,10 @@ Public Class InvoicingTransferTests
         SendGI = inst.P("Data", "gi-sender.db") : SendGA = inst.P("Data", "ga-sender.db")
         RecvGI = inst.P("Data", "gi-receiver.db") : RecvGA = inst.P("Data", "ga-receiver.db")
         For Each db In {SendGI, RecvGI}
-            CreateDb(db, InvoiceTables)
+            CreateDb(db, InvoiceSchema)
         Next
         For Each db In {SendGA, RecvGA}
-            CreateDb(db, AccountTables, VersionTables)
+            CreateDb(db, AccountSchema)
             Row(db, "Geski", "VersionNumber", "7.1")
         Next
         Row(SendGA, "Ixnorel", "VersionNumber", " 7.1")
@@ -104,7 +104,7 @@ Public Class InvoicingTransferTests
         UseDatabases(RecvGI, RecvGA)
         Assert.Equal(EFunctionReturn.EFRNoZipFiles, GT.ImportBaseInInvoicing(ETransMode.ETModeDisk, C1, abortFile))
         Dim xfer = inst.P("G7", "Model", "PartialDataTransfer", "GImportExport.mdb")
-        CreateDb(xfer, OwnerTable)
+        CreateDb(xfer, TransferSchema)
         Row(xfer, "OwnerCompany", "CompanyCode", "C1", "SeasonCode", "S23", "G7Version", "7.1")
         Assert.True(GT.BasicZipImportExport("", inst.P("Drive", "GIExp009.zip"), False))
         Assert.Equal(EFunctionReturn.EFRWrongSeasonCode, GT.ImportBaseInInvoicing(ETransMode.ETModeDisk, C1, abortFile))

@@ -2,72 +2,20 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' The test's own data for the partial transfers: table definitions (names and columns only, the
-''' type follows from the column name), the databases and model files made from them, and the DSN
-''' switch between a sender and a receiver database.
+''' The partial transfers' install, laid out from what ships: the transfer template from
+''' src/Install/GImportExport.sql, the accounting and invoicing schemas from stubs/C*.jpa (the ModelDB
+''' scripts, and the model and DSN databases built from them), and the DSN switch between a sender
+''' and a receiver database.
 ''' </summary>
 Public NotInheritable Class PartialTransData
-    Public Shared ReadOnly AccountTables() As String = {
-        "CashState:CompanyCode InternalRef UserCode CashDeskCode CashDeskModelCode CreationDate PositionNumber AccountingDate NumFirstTicket NumLastTicket StartCash StartCashCurrency StartCashRemark Status FirstAdjustTransaction BAlreadySent",
-        "PaymentOperation:CompanyCode CashState_InternalRef InternalRef TransactionCode OperationType OperationDate PaymentTypeCode MainCurrencyCode Amount Difference CurrencyCode CurrencyAmount ContractCustomerCompanyCode ContractCustomerCode Voucher ClientCompanyCode ClientCode",
-        "SaleOperation:CompanyCode CashState_InternalRef InternalRef CashDeskCode CashDeskModelCode UserCode TransactionCode OperationType TicketCompanyCode TicketCode TicketMinUnit TicketUsage TicketQuantity MainCurrencyCode TicketPrice Amount Difference CurrencyCode CurrencyTicketPrice CurrencyAmount RateTax DiscountRate PriceGroupCompanyCode PriceGroupCode ContractCustomerCompanyCode ContractCustomerCode Voucher ClientCompanyCode ClientCode OrderCompanyCode OrderCode StartValidityDate EndValidityDate RealNumberOfPrinted RealNumberOfDuplicate NumFirstTicket NumControlTicket BMoreInfo BInvoice BDiscount TaxAmount MSaleOperation_CompanyCode MSaleOperation_CashStateRef MSaleOperation_InternalRef",
-        "OrderOperation:CompanyCode CashState_InternalRef InternalRef CashDeskCode CashDeskModelCode UserCode TransactionCode OperationType MOrderOperation_CompanyCode MOrderOperation_CashStateRef MOrderOperation_InternalRef PaymentOperation_CompanyCode PaymentOperation_CashStateRef PaymentOperation_InternalRef OperationDate TicketCompanyCode TicketCode TicketMinUnit TicketUsage TicketQuantity MainCurrencyCode TicketPrice Amount Difference CurrencyCode CurrencyTicketPrice CurrencyAmount RateTax DiscountRate PriceGroupCompanyCode PriceGroupCode ContractCustomerCompanyCode ContractCustomerCode Voucher ClientCompanyCode ClientCode OrderCompanyCode OrderCode StartValidityDate EndValidityDate NumControlTicket BMoreInfo BInvoice BDiscount TaxAmount",
-        "SaleMoreInfo:SaleOperation_CompanyCode SaleOperation_CashStateRef SaleOperation_InternalRef InternalRef MoreInfoCompanyCode MoreInfoCode Info Quantity NumOrder",
-        "Stock:CashState_CompanyCode CashState_InternalRef PaperCompanyCode PaperCode InternalRef StartNum EndNum Quantity NoPrintedQuantity NPPQRemark",
-        "PaperManagement:CashState_CompanyCode CashState_InternalRef PaperCompanyCode PaperCode InternalRef StartNum EndNum Quantity",
-        "PaymentMoreInfo:PaymentOperation_CompanyCode PaymentOperation_CashStateRef PaymentOperation_InternalRef InternalRef MoreInfoCompanyCode MoreInfoCode Info",
-        "OrderMoreInfo:OrderOperation_CompanyCode OrderOperation_CashStateRef OrderOperation_InternalRef InternalRef MoreInfoCompanyCode MoreInfoCode Info Quantity NumOrder",
-        "SaleOperationInvoice:SaleOperation_CompanyCode SaleOperation_CashStateRef SaleOperation_InternalRef Invoice_CompanyCode Invoice_Code",
-        "OrderOperationInvoice:OrderOperation_CompanyCode OrderOperation_CashStateRef OrderOperation_InternalRef Invoice_CompanyCode Invoice_Code",
-        "PaymentOperationInvoice:PaymentOperation_CompanyCode PaymentOperation_CashStateRef PaymentOperation_InternalRef Invoice_CompanyCode Invoice_Code",
-        "SaleOperationDiscountInvoice:SaleOperation_CompanyCode SaleOperation_CashStateRef SaleOperation_InternalRef Invoice_CompanyCode Invoice_Code",
-        "OrderOperationDiscountInvoice:OrderOperation_CompanyCode OrderOperation_CashStateRef OrderOperation_InternalRef Invoice_CompanyCode Invoice_Code",
-        "CreditTemposki:CompanyCode CashState_InternalRef InternalRef TransactionCode OperationDate CardNumber BarCode Credit",
-        "SaleCancel:SCashState_InternalRef SaleInternalRef CCashState_InternalRef CancelInternalRef NumTicket",
-        "SErrors:CompanyCode SCashState_InternalRef InternalRef ErrorInternalRef ErrorDate TransactionCode TicketNumber Source PrinterCode PrinterTypeCode PrinterLabel ErrorCode Label",
-        "RecycledKeycard:CompanyCode SCashState_InternalRef InternalRef SerialNumber RecycledDate"}
-    Public Shared ReadOnly InvoiceTables() As String = {
-        "Invoice:CompanyCode Code IType Comment ExternalRef CreationDate StartDate EndDate InvoiceDate ValidationDate PaymentDate IrrecoverableDate Status Edit Irrecoverable CurrencyCode SaveSaleAmount DetailAmount SalePayDetailAmount TermPayDetailAmount InvoiceAmount TaxAmount SaleAmount AdjustmentAmount InvoiceAmountTotal PaymentAmountTotal CreditAmount CreditAmountRest ContractDiscount ExtraDiscount EDComment PartialPayment PPComment DetailPresentation TotalsPresentation Rollup MoreInfo PriceGroup Group_CompanyCode Group_Type Group_Code ContractCustomer_CompanyCode ContractCustomer_Code Report InformationAmount TaxInformationAmount Adjustment LimitVoucher IDateMode BAlreadySent",
-        "InvoiceDetail:CompanyCode Invoice_Code Num IDType AccountingDate OperationDate Reference Label Quantity UnitPrice TaxRate Amount Voucher PriceGroup_CompanyCode PriceGroup_Code",
-        "SalePaymentDetail:CompanyCode Invoice_Code Num AccountingDate OperationDate PaymentTypeCode Label Amount Voucher",
-        "InformationDetail:CompanyCode Invoice_Code Num IDType InformationDate Reference Label Quantity UnitPrice TaxRate Amount Voucher Adjustment",
-        "InvoiceVoucher:CompanyCode Invoice_Code Voucher ContractCustomer_CompanyCode ContractCustomer_Code Group_CompanyCode Group_Code"}
-    Public Shared ReadOnly VersionTables() As String = {"Geski:VersionNumber", "Ixnorel:VersionNumber"}
-    Public Shared ReadOnly OwnerTable() As String = {"OwnerCompany:CompanyCode SeasonCode G7Version"}
+    Public Shared ReadOnly AccountSchema As String = Path.Combine(TestInstall.RepoRoot, "stubs", "CGaccount.jpa")
+    Public Shared ReadOnly InvoiceSchema As String = Path.Combine(TestInstall.RepoRoot, "stubs", "CGinvoicing.jpa")
+    Public Shared ReadOnly TransferSchema As String = Path.Combine(TestInstall.RepoRoot, "src", "Install", "GImportExport.sql")
 
-    ''' <summary>An SQL Server type picked from the column name.</summary>
-    Private Shared Function ColType(ByVal c As String) As String
-        If c.EndsWith("Date") Then Return "datetime"
-        If Regex.IsMatch(c, "^B[A-Z]") Then Return "bit"
-        If Regex.IsMatch(c, "(Amount|Price|Cash|Credit|Rate)$") Then Return "float"
-        If Regex.IsMatch(c, "^Num|(Status|Number|Quantity|Num|Type|Usage|Unit|Order)$") Then Return "int"
-        Return "nvarchar(20)"
-    End Function
-
-    Private Shared Iterator Function Defs(ByVal tables As IEnumerable(Of String)) As IEnumerable(Of Tuple(Of String, String()))
-        For Each t In tables
-            Dim p = t.Split(":"c)
-            Yield Tuple.Create(p(0), p(1).Split(" "c))
-        Next
-    End Function
-
-    ''' <summary>Creates an SQLite file holding the tables (replaced when it exists).</summary>
-    Public Shared Sub CreateDb(ByVal file As String, ByVal ParamArray tableSets()() As String)
+    ''' <summary>Creates an SQLite file from a schema (replaced when it exists); in a .jpa script each GO line ends a statement.</summary>
+    Public Shared Sub CreateDb(ByVal file As String, ByVal schemaFile As String)
         If IO.File.Exists(file) Then IO.File.Delete(file)
-        Dim script = String.Join(";", From d In Defs(tableSets.SelectMany(Function(s) s))
-                                      Select "CREATE TABLE " & d.Item1 & " (" & String.Join(", ", d.Item2.Select(Function(c) c & " " & ColType(c))) & ")")
-        TestInstall.RunScript(file, script)
-    End Sub
-
-    ''' <summary>A plain C&lt;name&gt;.jpa script: one CREATE TABLE ... GO block per table.</summary>
-    Public Shared Sub WriteJpa(ByVal file As String, ByVal tables() As String)
-        Dim sb As New Text.StringBuilder
-        For Each d In Defs(tables)
-            sb.AppendLine("CREATE TABLE " & d.Item1).AppendLine("(")
-            sb.AppendLine(String.Join("," & vbCrLf, d.Item2.Select(Function(c) " " & c & " " & ColType(c) & " NULL")))
-            sb.AppendLine(")").AppendLine("GO")
-        Next
-        IO.File.WriteAllText(file, sb.ToString())
+        TestInstall.RunScript(file, Regex.Replace(IO.File.ReadAllText(schemaFile), "^\s*GO\s*$", ";", RegexOptions.Multiline Or RegexOptions.IgnoreCase))
     End Sub
 
     ''' <summary>INSERT of one row: Row(db, "T", "Col1", v1, "Col2", v2, ...).</summary>
@@ -86,15 +34,15 @@ Public NotInheritable Class PartialTransData
         Return value.ToString("yyyy-MM-dd HH:mm:ss")
     End Function
 
-    ''' <summary>Lays out the model files under G7Path (modeldb, ModelDB) once per install.</summary>
+    ''' <summary>Lays out the model files under G7Path (modeldb, ModelDB) as the README says.</summary>
     Public Shared Sub Models(ByVal inst As TestInstall)
         Directory.CreateDirectory(inst.P("G7", "ModelDB"))
         Directory.CreateDirectory(inst.P("Data", "WorkTrans"))
-        CreateDb(inst.P("G7", "modeldb", "GImportExport.mdb"), OwnerTable)
-        CreateDb(inst.P("G7", "modeldb", "Gaccount.mdb"), AccountTables)
-        WriteJpa(inst.P("G7", "ModelDB", "CGaccount.jpa"), AccountTables)
-        CreateDb(inst.P("G7", "modeldb", "Ginvoicing.mdb"), InvoiceTables)
-        WriteJpa(inst.P("G7", "ModelDB", "CGinvoicing.jpa"), InvoiceTables)
+        CreateDb(inst.P("G7", "modeldb", "GImportExport.mdb"), TransferSchema)
+        CreateDb(inst.P("G7", "modeldb", "Gaccount.mdb"), AccountSchema)
+        IO.File.Copy(AccountSchema, inst.P("G7", "ModelDB", "CGaccount.jpa"), True)
+        CreateDb(inst.P("G7", "modeldb", "Ginvoicing.mdb"), InvoiceSchema)
+        IO.File.Copy(InvoiceSchema, inst.P("G7", "ModelDB", "CGinvoicing.jpa"), True)
     End Sub
 
     ''' <summary>Points the DSN (an SQL Server DSN, as installed) at another database file.</summary>
