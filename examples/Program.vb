@@ -12,7 +12,7 @@ Module Program
         Dim root As String = If(args.Length > 1, args(1), Path.Combine(Path.GetTempPath(), "gtransmission-example"))
         Dim install As String = Path.Combine(repo, "src", "Install")
         If Directory.Exists(root) Then Directory.Delete(root, True)
-        For Each d In {"G7/Message", "Data", "Local/LocalIni", "Local/LOCALDB", "Shared", "Temp", "Drive"}
+        For Each d In {"G7/Message", "Data/INI", "Local/LocalIni", "Local/LOCALDB", "Shared", "Temp", "Drive"}
             Directory.CreateDirectory(Path.Combine(root, d))
         Next
         File.Copy(Path.Combine(install, "Message", "GTransmission.msg"), Path.Combine(root, "G7", "Message", "GTransmission.msg"))
@@ -20,11 +20,12 @@ Module Program
         CreateDatabase(Path.Combine(root, "Local", "LOCALDB", "GTransmission.mdb"), Path.Combine(install, "GTransmission.sql"))
         CreateDatabase(Path.Combine(root, "Local", "GData.db"), Path.Combine(repo, "stubs", "GData.sql"))
         File.WriteAllText(Path.Combine(root, "Local", "Dsn.ini"), "[GData]" & vbLf & "Driver=SQLServer" & vbLf & "Database=" & Path.Combine(root, "Local", "GData.db") & vbLf)
+        File.WriteAllText(Path.Combine(root, "Data", "INI", "GSeason.ini"), "[Season]" & vbLf & "Code=S24" & vbLf)
         Dim settings As String = Path.Combine(root, "g7.ini")
         File.WriteAllText(settings, "[Paths]" & vbLf & "G7Path=" & Path.Combine(root, "G7") & vbLf & "GPath=" & Path.Combine(root, "Data") & vbLf &
                           "GLocalPath=" & Path.Combine(root, "Local") & vbLf & "GSharedPath=" & Path.Combine(root, "Shared") & vbLf &
                           "Temp=" & Path.Combine(root, "Temp") & vbLf & "Drive=" & Path.Combine(root, "Drive") & "/" & vbLf &
-                          "[Season]" & vbLf & "Code=S24" & vbLf & "[Database]" & vbLf & "GData=GData" & vbLf)
+                          "[Database]" & vbLf & "GData=GData" & vbLf)
         Environment.SetEnvironmentVariable("G7INI", settings)
 
         Dim GT = New GTransmission.GTGlobal().GT

@@ -68,6 +68,7 @@ Public Class GTransNet
         End If
 
         If bFtp Then
+            FtpMgr.PassiveMode = bFTPPassiveMode
             ' Outside modem mode the loop stops after the first try, whatever the result. A modem
             ' gets up to 6 tries 5 s apart, so at most 25 s of waiting.
             For i = 1 To 6  'MAX 6 session java

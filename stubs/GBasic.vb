@@ -87,7 +87,12 @@ Namespace GBasic
             Settings.ReadString("Paths", "GLocalPath", "", GLocalPath)
             Settings.ReadString("Paths", "Temp", "", Temp)
             Settings.ReadString("Paths", "Drive", "", Drive)
-            Settings.ReadString("Season", "Code", "", ActiveSeasonCode)
+            Dim season As New GConfig, seasonFile As String = ConcatDirectoryFile(GPath, "INI\GSeason.ini")
+            If Not season.Init(seasonFile) Then
+                ErrorInitMessage(MessageForInit(EInitMessages.MsgErrorReadConfig) & " season file " & seasonFile, "GGBasic", "Init", "")
+                Return False
+            End If
+            season.ReadString("Season", "Code", "", ActiveSeasonCode)
             Settings.ReadString("Database", "UserName", "", UserName)
             Settings.ReadString("Database", "Password", "", Password)
             Return True
@@ -104,7 +109,9 @@ Namespace GBasic
         End Sub
 
         Public Function FileIsAccessible(ByVal path As String) As Boolean
-            Return File.Exists(path)
+            If File.Exists(path) Then Return True
+            [Error].InitWithString("File not found", GDeclaration.EErrorLevel.ErrorLevelError, "GGBasic", "FileIsAccessible", path)
+            Return False
         End Function
 
         Public Function DirIsAccessible(ByVal path As String, Optional ByVal bMessage As Boolean = False) As Boolean
@@ -1178,11 +1185,17 @@ Namespace GBasic
     ''' <summary>FTP sessions over the framework's FtpWebRequest; the host may carry a port ("host:port").</summary>
     Public Class GFTPMgr
         Private mSessions As New List(Of GFTPSession)
+        Public PassiveMode As Boolean = True
 
-        ''' <summary>Opens a session and checks the login by listing the root.</summary>
+        ''' <summary>Opens a session and checks the login by listing the root; a refusal sets GB.Error.</summary>
         Public Function CreateSession(ByVal host As String, ByVal user As String, ByVal password As String, ByRef session As GFTPSession) As Boolean
-            Dim s As New GFTPSession(host, user, password)
-            If Not s.IsDirectoryExist("\") Then Return False
+            Dim s As New GFTPSession(host, user, password, PassiveMode)
+            Try
+                s.Request("\", WebRequestMethods.Ftp.ListDirectory, True).GetResponse().Close()
+            Catch ex As Exception
+                GBGlobal.GB.Error.InitWithString(ex.Message, GDeclaration.EErrorLevel.ErrorLevelError, "GFTPMgr", "CreateSession", user & "@" & host)
+                Return False
+            End Try
             mSessions.Add(s)
             session = s
             Return True
@@ -1198,14 +1211,15 @@ Namespace GBasic
 
     ''' <summary>
     ''' One FTP login. Remote paths are written with backslashes from the FTP root. Every command is
-    ''' one request (passive, binary); a closed session refuses them.
+    ''' one request (binary, passive unless the manager says otherwise); a closed session refuses them.
     ''' </summary>
     Public Class GFTPSession
         Private mHost, mUser, mPassword As String
-        Private mClosed As Boolean
+        Private mClosed, mPassive As Boolean
         Private mFound As New List(Of Object())
 
-        Public Sub New(ByVal host As String, ByVal user As String, ByVal password As String)
+        Public Sub New(ByVal host As String, ByVal user As String, ByVal password As String, ByVal passive As Boolean)
+            mPassive = passive
             mHost = If(host.StartsWith("ftp://", StringComparison.OrdinalIgnoreCase), host.Substring(6), host).TrimEnd("/"c)
             mUser = user
             mPassword = password
@@ -1215,7 +1229,7 @@ Namespace GBasic
             mClosed = True
         End Sub
 
-        Private Function Request(ByVal remote As String, ByVal method As String, Optional ByVal asFolder As Boolean = False) As FtpWebRequest
+        Friend Function Request(ByVal remote As String, ByVal method As String, Optional ByVal asFolder As Boolean = False) As FtpWebRequest
             If mClosed Then Throw New InvalidOperationException("FTP session closed")
             Dim parts As New List(Of String)
             For Each p As String In remote.Split("\"c, "/"c)
@@ -1224,7 +1238,7 @@ Namespace GBasic
             Dim req As FtpWebRequest = CType(WebRequest.Create("ftp://" & mHost & "/" & String.Join("/", parts) & If(asFolder AndAlso parts.Count > 0, "/", "")), FtpWebRequest)
             req.Method = method
             If mUser <> "" Then req.Credentials = New NetworkCredential(mUser, mPassword)
-            req.UsePassive = True
+            req.UsePassive = mPassive
             req.UseBinary = True
             req.KeepAlive = False
             req.Timeout = 20000

@@ -6,13 +6,14 @@ Imports Xunit
 
 ''' <summary>
 ''' A Debian server on 127.0.0.1 at a free port, run by /usr/bin/python3 for the tests of one class
-''' and stopped on Dispose. Args gets {0} = port and {1} = folder.
+''' and stopped on Dispose. Args gets {0} = port and {1} = folder; Log holds what the server wrote.
 ''' </summary>
 Public MustInherit Class NetworkServer
     Implements IDisposable
     Public ReadOnly Port As Integer
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "gtsrv-" & Guid.NewGuid().ToString("N").Substring(0, 8))
     Private ReadOnly mProc As Process
+    Private ReadOnly mLog As New Text.StringBuilder
 
     Protected Sub New(ByVal args As String, ByVal createFolder As Boolean)
         If createFolder Then Directory.CreateDirectory(Folder)
@@ -23,6 +24,11 @@ Public MustInherit Class NetworkServer
         Dim psi As New ProcessStartInfo("/usr/bin/python3", String.Format(args, Port, Folder)) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         mProc = Process.Start(psi)
+        AddHandler mProc.ErrorDataReceived, Sub(s, e)
+                                                SyncLock mLog
+                                                    mLog.AppendLine(e.Data)
+                                                End SyncLock
+                                            End Sub
         mProc.BeginOutputReadLine()
         mProc.BeginErrorReadLine()
         Dim until As Date = Now.AddSeconds(15)
@@ -38,6 +44,14 @@ Public MustInherit Class NetworkServer
         Loop
     End Sub
 
+    Public ReadOnly Property Log As String
+        Get
+            SyncLock mLog
+                Return mLog.ToString()
+            End SyncLock
+        End Get
+    End Property
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not mProc.HasExited Then mProc.Kill()
         mProc.WaitForExit(5000)
@@ -48,7 +62,7 @@ End Class
 Public Class NetworkFtpServer
     Inherits NetworkServer
     Public Sub New()
-        MyBase.New("-m pyftpdlib -i 127.0.0.1 -p {0} -w -d {1} -u desk -P pw", True)
+        MyBase.New("-m pyftpdlib -i 127.0.0.1 -p {0} -w -d {1} -u desk -P pw -D", True)
     End Sub
 End Class
 
@@ -159,17 +173,16 @@ Public Class NetworkShareTests
     Inherits NetworkBase
 
     <Fact>
-    Public Sub TestSeasonReadsTheRemoteSeasonAndRefusesAnother()
-        Dim remote = Share("season")
-        Dim tn = Select_(Config(remote))
-        Put(remote, "INI\GSeason.ini", "[Season]" & vbLf & "Code=" & TestInstall.Season & vbLf)
+    Public Sub TestSeasonReadsTheRemoteSiteSeasonAndRefusesAnother()
+        Dim other As New TestInstall(TestInstall.Season, True)
+        Dim tn = Select_(Config(other.P("Data")))
         Assert.True(tn.TestSeason())
 
-        Put(remote, "INI\GSeason.ini", "[Season]" & vbLf & "Code=S23" & vbLf)
+        Put(other.P("Data"), "INI\GSeason.ini", "[Season]" & vbLf & "Code=S23" & vbLf)
         Assert.False(tn.TestSeason())
         Assert.Equal("The remote season is not the active season", TestInstall.GT.Error.Message)
 
-        File.Delete(Path.Combine(remote, "INI", "GSeason.ini"))
+        File.Delete(other.P("Data", "INI", "GSeason.ini"))
         Assert.True(tn.TestSeason(True))
         Assert.False(tn.TestSeason(False))
     End Sub
@@ -286,11 +299,34 @@ Public Class NetworkFtpTests
     Public Sub SelectDestinationLogsInAndCloseSessionEndsTheSession()
         Dim tn = TestInstall.GT.TransNet
         Assert.False(tn.SelectDestination(Ftp("wrong"), Desk()))
+        Assert.Equal("CreateSession", TestInstall.GT.Error.Method)
+        Assert.Equal("desk@127.0.0.1:" & Srv.Port, TestInstall.GT.Error.Info)
         Select_(Ftp())
         Put(Srv.Folder, "INI\GSeason.ini", "[Season]" & vbLf & "Code=" & TestInstall.Season & vbLf)
         Assert.True(tn.TestSeason())
         tn.CloseSession()
         Assert.False(tn.TestSeason())
+    End Sub
+
+    ''' <summary>Another site, in its own AppDomain, reads the remote season over FTP.</summary>
+    Public Class OtherSite
+        Inherits MarshalByRefObject
+        Public Function TestSeasonOverFtp(ByVal settingsFile As String, ByVal host As String) As Boolean
+            Environment.SetEnvironmentVariable("G7INI", settingsFile)
+            Dim GT = New GTGlobal().GT
+            Return GT.Init() AndAlso GT.TransNet.SelectDestination(Config(host, ftp:=True), Desk()) AndAlso GT.TransNet.TestSeason()
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub PassiveModeZeroInGTransmissionIniUsesActiveMode()
+        Dim other As New TestInstall(TestInstall.Season, True)
+        Dim ini = other.P("Local", "LocalIni", "GTransmission.ini")
+        File.WriteAllText(ini, File.ReadAllText(ini).Replace("PassiveMode=1", "PassiveMode=0"))
+        Put(Srv.Folder, "INI\GSeason.ini", "[Season]" & vbLf & "Code=" & TestInstall.Season & vbLf)
+        Dim before = Srv.Log.Length
+        Assert.True(TestInstall.Elsewhere(Function(s As OtherSite) s.TestSeasonOverFtp(other.SettingsFile, "127.0.0.1:" & Srv.Port)))
+        Assert.Matches("<- (PORT|EPRT) ", Srv.Log.Substring(before))
     End Sub
 
     <Fact>

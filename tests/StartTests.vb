@@ -39,23 +39,20 @@ Public Class StartTests
     End Class
 
     Private Shared Function InitElsewhere(ByVal settingsFile As String) As String
-        Dim saved = Environment.GetEnvironmentVariable("G7INI")
-        Dim dom = AppDomain.CreateDomain("fresh", Nothing, AppDomain.CurrentDomain.SetupInformation)
-        Try
-            Dim fs = CType(dom.CreateInstanceAndUnwrap(GetType(FreshStart).Assembly.FullName, GetType(FreshStart).FullName), FreshStart)
-            Return fs.Init(settingsFile)
-        Finally
-            AppDomain.Unload(dom)
-            Environment.SetEnvironmentVariable("G7INI", saved)
-        End Try
+        Return TestInstall.Elsewhere(Function(fs As FreshStart) fs.Init(settingsFile))
     End Function
 
     <Fact>
-    Public Sub InitFailsWhenTheSettingsFileOrGTransmissionIniIsMissing()
+    Public Sub InitFailsWhenTheSettingsFileGSeasonIniOrGTransmissionIniIsMissing()
         Dim msg = InitElsewhere(Path.Combine(Path.GetTempPath(), "no-such-settings.ini"))
         Assert.Contains("settings file", msg)
 
         Dim noIni As New TestInstall("", False)
+        File.Move(noIni.P("Data", "INI", "GSeason.ini"), noIni.P("Data", "INI", "GSeason.old"))
+        msg = InitElsewhere(noIni.SettingsFile)
+        Assert.Contains("GSeason.ini", msg)
+
+        File.Move(noIni.P("Data", "INI", "GSeason.old"), noIni.P("Data", "INI", "GSeason.ini"))
         msg = InitElsewhere(noIni.SettingsFile)
         Assert.Contains("GTransmission.ini", msg)
     End Sub

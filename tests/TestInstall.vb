@@ -52,7 +52,7 @@ Public Class TestInstall
 
     Public Sub New(ByVal seasonCode As String, ByVal withLocalIni As Boolean)
         Root = Path.Combine(Path.GetTempPath(), "gtinst-" & Guid.NewGuid().ToString("N").Substring(0, 8))
-        For Each d In {"G7/Message", "G7/Model/DataTransfer", "G7/Model/PartialDataTransfer", "G7/modeldb", "Data", "Local/LocalIni", "Local/LOCALDB", "Shared", "Temp", "Drive"}
+        For Each d In {"G7/Message", "G7/Model/DataTransfer", "G7/Model/PartialDataTransfer", "G7/modeldb", "Data/INI", "Local/LocalIni", "Local/LOCALDB", "Shared", "Temp", "Drive"}
             Directory.CreateDirectory(P(d))
         Next
         Dim inst As String = Path.Combine(RepoRoot, "src", "Install")
@@ -61,14 +61,29 @@ Public Class TestInstall
         RunScript(P("Local", "LOCALDB", "GTransmission.mdb"), File.ReadAllText(Path.Combine(inst, "GTransmission.sql")))
         RunScript(P("Local", "GData.db"), File.ReadAllText(Path.Combine(RepoRoot, "stubs", "GData.sql")))
         File.WriteAllText(P("Local", "Dsn.ini"), "[GData]" & vbLf & "Driver=SQLServer" & vbLf & "Database=" & P("Local", "GData.db") & vbLf)
+        File.WriteAllText(P("Data", "INI", "GSeason.ini"), "[Season]" & vbLf & "Code=" & seasonCode & vbLf)
         SettingsFile = P("g7.ini")
         File.WriteAllText(SettingsFile, String.Join(vbLf, {
             "[Paths]", "G7Path=" & P("G7"), "GPath=" & P("Data"), "GLocalPath=" & P("Local"), "GSharedPath=" & P("Shared"),
             "Temp=" & P("Temp"), "Drive=" & P("Drive") & "/",
-            "[Season]", "Code=" & seasonCode,
             "[Database]", "GData=GData", "GAccount=GAccount", "GInvoicing=GInvoicing", "GGClient=GGClient",
             "[Mail]", "Sender=desk@example.test", "SmtpServer=127.0.0.1", "SmtpPort=2525"}) & vbLf)
     End Sub
+
+    ''' <summary>
+    ''' Creates a T in a fresh AppDomain, where GT and InitOK are new (another site), and hands it to
+    ''' use; G7INI is restored afterwards.
+    ''' </summary>
+    Public Shared Function Elsewhere(Of T As MarshalByRefObject, R)(ByVal use As Func(Of T, R)) As R
+        Dim saved = Environment.GetEnvironmentVariable("G7INI")
+        Dim dom = AppDomain.CreateDomain("fresh", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            Return use(CType(dom.CreateInstanceAndUnwrap(GetType(T).Assembly.FullName, GetType(T).FullName), T))
+        Finally
+            AppDomain.Unload(dom)
+            Environment.SetEnvironmentVariable("G7INI", saved)
+        End Try
+    End Function
 
     ''' <summary>Runs a script of statements separated by ";" on an SQLite file (created if missing).</summary>
     Public Shared Sub RunScript(ByVal dbFile As String, ByVal script As String)

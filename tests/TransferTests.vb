@@ -151,6 +151,10 @@ Public Class TransferTests
         Assert.Equal(8, TestInstall.GT.Error.Domain)
         Assert.Equal(0, TestInstall.GT.Error.Label)
         Assert.False(IO.File.Exists(inst.P("Data", "T4Old", "o.txt")))
+
+        Assert.False(tm.ReceiveLocal(inst.P("Drive", "T4none.g7data"), True))
+        Assert.Equal("File not found", TestInstall.GT.Error.Message)
+        Assert.EndsWith("T4none.g7data", TestInstall.GT.Error.Info)
     End Sub
 
     <Fact>
