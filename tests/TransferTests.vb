@@ -131,6 +131,22 @@ Public Class TransferTests
     End Sub
 
     <Fact>
+    Public Sub SendDiskWithUseBitArchiveCarriesOnlyTheFilesChangedSinceTheLastSend()
+        Dim inst = TestInstall.Current
+        Put(inst.P("Data", "T4Bit", "a.txt"), "a")
+        Put(inst.P("Data", "T4Bit", "b.txt"), "b")
+        Dim tm = Model("T4BIT", "Label=Bit" & vbCrLf & "UseBitArchive=1", "file=GPATH\T4Bit\*.txt")
+        Dim comment As String = Nothing
+        Assert.True(tm.SendDisk(), TestInstall.GT.Error.ToString())
+        Assert.Equal({"GPATH/T4Bit/a.txt", "GPATH/T4Bit/b.txt"}, Entries(inst.P("Drive", "T4BIT.g7data"), comment).OrderBy(Function(n) n))
+        Assert.False(tm.SearchLocalFiles())
+
+        Put(inst.P("Data", "T4Bit", "b.txt"), "b2")
+        Assert.True(tm.SendDisk(), TestInstall.GT.Error.ToString())
+        Assert.Equal({"GPATH/T4Bit/b.txt"}, Entries(inst.P("Drive", "T4BIT.g7data"), comment))
+    End Sub
+
+    <Fact>
     Public Sub ReceiveDiskCopiesEachRootOverTheLocalOne()
         Dim inst = TestInstall.Current
         MakeArchive(inst.P("Drive", "T4R.g7data"), TestInstall.Season, "GPATH/T4Recv/r.txt", "G7PATH/T4Recv/g.txt", "GSHAREDPATH/T4Recv/s.txt")
