@@ -151,7 +151,7 @@ Public Class GGTransmission
                 End If
 
             End With
-            InitOK = True
+            InitOK = Init
         End If
 
 
@@ -302,6 +302,7 @@ Public Class GGTransmission
     ''' Uses the DSN built by Init, so Init must have run first.
     ''' </summary>
     Public Function ConnectDB() As Boolean
+        DisconnectDB()
         MDB = New GMDB
         ConnectDB = MDB.Init(DSN)
     End Function
@@ -449,9 +450,9 @@ Public Class GGTransmission
                             Case DAO.DataTypeEnum.dbInteger, DAO.DataTypeEnum.dbLong, DAO.DataTypeEnum.dbDecimal _
                              , DAO.DataTypeEnum.dbSingle, DAO.DataTypeEnum.dbBigInt, DAO.DataTypeEnum.dbByte _
                              , DAO.DataTypeEnum.dbNumeric
-                                ' Integer and decimal values are inserted with ToString and no
-                                ' quoting.
-                                pstr_Values = pstr_Values & Result.rdoColumns(Recordset.Name).Value.ToString
+                                ' Integer and decimal values are inserted in the invariant culture
+                                ' (a point as decimal separator) and with no quoting.
+                                pstr_Values = pstr_Values & Convert.ToString(Result.rdoColumns(Recordset.Name).Value, Globalization.CultureInfo.InvariantCulture)
                             Case DAO.DataTypeEnum.dbDouble
                                 pgc_GFloat.SQLToVB(Result.rdoColumns(Recordset.Name).Value)
                                 pstr_Values = pstr_Values & pgc_GFloat.VBtoSQL
@@ -465,12 +466,12 @@ Public Class GGTransmission
                                 Else
                                     pstr_Values = pstr_Values & pgc_GDate.DateTimeVBtoSQL(DestMDB.BaseType)
                                 End If
-                            ' Memo contents are never copied; the column is always written as
-                            ' NULL.
+                            ' Memo and binary contents are never copied; the column is always
+                            ' written as NULL.
                             Case DAO.DataTypeEnum.dbMemo
                                 pstr_Values = pstr_Values & "NULL"
                             Case DAO.DataTypeEnum.dbOLE, DAO.DataTypeEnum.dbVarBinary, DAO.DataTypeEnum.dbBinary, DAO.DataTypeEnum.dbLongBinary
-                                pstr_Values = pstr_Values & ""
+                                pstr_Values = pstr_Values & "NULL"
                         End Select
                     Else
                         pstr_Values = pstr_Values & "NULL"
@@ -555,6 +556,7 @@ Public Class GGTransmission
                             pstr_QueryLine = String.Empty
                         Catch ex As Exception
                             [Error].InitWithString(ex.Message, GBasic.GDeclaration.EErrorLevel.ErrorCommentary, "GGTransmission", "CreateTableInTranfertDB", pstr_QueryLine, "", 0, "")
+                            pjpa_Reader.Close()
                             CreateTableInTranfertDB = False
                             Exit Function
                         End Try
@@ -659,7 +661,7 @@ Public Class GGTransmission
                             Case DAO.DataTypeEnum.dbInteger, DAO.DataTypeEnum.dbLong, DAO.DataTypeEnum.dbDecimal _
                              , DAO.DataTypeEnum.dbSingle, DAO.DataTypeEnum.dbBigInt, DAO.DataTypeEnum.dbByte _
                              , DAO.DataTypeEnum.dbNumeric
-                                pstr_Values = pstr_Values & DestRecordset.Value.ToString
+                                pstr_Values = pstr_Values & Convert.ToString(DestRecordset.Value, Globalization.CultureInfo.InvariantCulture)
                             Case DAO.DataTypeEnum.dbDouble
                                 pgc_GFloat = New GBDouble
                                 pgc_GFloat.SQLToVB(DestRecordset.Value)
@@ -681,7 +683,7 @@ Public Class GGTransmission
                             Case DAO.DataTypeEnum.dbMemo
                                 pstr_Values = pstr_Values & "NULL"
                             Case DAO.DataTypeEnum.dbOLE, DAO.DataTypeEnum.dbVarBinary, DAO.DataTypeEnum.dbBinary, DAO.DataTypeEnum.dbLongBinary
-                                pstr_Values = pstr_Values & ""
+                                pstr_Values = pstr_Values & "NULL"
                         End Select
                     Else
                         pstr_Values = pstr_Values & "NULL"

@@ -737,6 +737,7 @@ Public Class GMTransmission
             TransmissionConfig.Current = MyResult.rdoColumns("Current").Value
             TransmissionConfig.UseFTP.Value = MyResult.rdoColumns("UseFtp").Value
         End If
+        If Not (MyResult Is Nothing) Then MyResult.Close()
 
         Dim GC As GData.GCashDesk = GData.GDataProxy.GetCashDesk(CompanyCode, CashDeskCode)
 
@@ -1102,10 +1103,10 @@ L1:
 
                     If GTransmissionConfig.FindByCashDeskCode(CompanyCode, GCDL.CashDeskCode, TC) Then
                         GCDL.TMethod = TC.Current
-                        CashDeskLists.Add(GCDL)
                     Else
                         GCDL.TMethod = GDeclaration.ECurrentTransmission.ECTNone
                     End If
+                    CashDeskLists.Add(GCDL)
 
                     MyResult.MoveNext()
                 Next
@@ -1113,6 +1114,7 @@ L1:
         Else
             GTI.Error.Init(MMessage, 1, ELabel.EGetGDCashDesks, EErrorLevel.EError, "GMTransmission", "GetGDCashDesks")
         End If
+        If Not (MyResult Is Nothing) Then MyResult.Close()
 
         If CashDeskLists.Count = 0 Then
             GetGDCashDesks = False
@@ -1159,6 +1161,7 @@ L1:
         Else
             GTI.Error.Init(MMessage, 1, ELabel.EGetAllConfiguredCashDesks, EErrorLevel.EError, "GMTransmission", "GetAllConfiguredCashDesks")
         End If
+        If Not (MyResult Is Nothing) Then MyResult.Close()
 
         If CashDeskLists.Count = 0 Then
             GetAllConfiguredCashDesks = False

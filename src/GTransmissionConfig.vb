@@ -49,7 +49,9 @@ Imports GData
 				Return True
 			End If
 		End If
-		' Any other case falls back to the stored config of the destination till.
+		' Any other case falls back to the stored config of the destination till; with no
+		' destination there is none.
+		If destination Is Nothing Then Return False
 		Return GGlobal.MTransmission.FindTransmissionConfig(destination.CompanyCode, destination.Code, TransmissionConfig)
 	End Function
 

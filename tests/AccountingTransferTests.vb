@@ -120,6 +120,50 @@ Public Class AccountingTransferTests
         Assert.EndsWith("GAExp009.zip", abortFile)
     End Sub
 
+    ''' <summary>
+    ''' The partial copies both ways, on a model table with a decimal and a binary column (the shipped
+    ''' schemas have none), under a culture that writes a comma as decimal separator.
+    ''' </summary>
+    <Fact>
+    Public Sub PartialCopiesWriteDecimalsWithAPointAndBinaryAsNullUnderACommaCulture()
+        Dim schema = inst.P("G7", "ModelDB", "CGtest.jpa")
+        File.WriteAllText(schema, "CREATE TABLE Price" & vbLf & "(Code nvarchar(10) NULL," & vbLf & " Amount decimal(10,2) NULL," & vbLf & " Pic blob NULL)" & vbLf & "GO" & vbLf)
+        CreateDb(inst.P("G7", "modeldb", "Gtest.mdb"), schema)
+        CreateDb(Sender, schema)
+        Row(Sender, "Price", "Code", "P1", "Amount", 12.5D, "Pic", New Byte() {1, 2})
+        Dim xfer = inst.P("Data", "gtest-transfer.db")
+        CreateDb(xfer, TransferSchema)
+        Dim dsn As New GDsn
+        dsn.InitAccess("_TMPTEST", xfer)
+        Assert.True(dsn.AddNew(False))
+        Dim transfer As New GMDB
+        Assert.True(transfer.Init("_TMPTEST"))
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Try
+            ' Export side: GAccount rows into the transfer database, its table made from the script.
+            UseDsn("GAccount", Sender)
+            Assert.True(GT.InitGA(C1))
+            Dim rs As GMDBResultSet = Nothing, n As Integer
+            Assert.True(GAccount.GAGlobal.GA.ExecuteQueryWithResult("SELECT * FROM Price", rs, n))
+            Assert.True(GT.CopyDataForPartialTrans("Gtest", "Price", rs, transfer))
+            Assert.Equal("P1|12.5|1", Sql(xfer, "SELECT Code || '|' || Amount || '|' || (Pic IS NULL) FROM Gtest_Price"))
+
+            ' Import side: transfer rows into GAccount.
+            Row(xfer, "Gtest_Price", "Code", "P2", "Amount", 7.25D, "Pic", New Byte() {3})
+            Dim dao As New GMDBDAO
+            Assert.True(dao.Init(xfer))
+            Dim daoRs As DAO.Recordset = Nothing
+            Assert.True(dao.ExecuteQueryWithResult("SELECT * FROM Gtest_Price WHERE Code = 'P2'", daoRs, n))
+            Assert.True(GT.CopyDataFromPartialTrans(daoRs, "GAccount", "Price"))
+            Assert.Equal("P2|7.25|1", Sql(Sender, "SELECT Code || '|' || Amount || '|' || (Pic IS NULL) FROM Price WHERE Code = 'P2'"))
+            dao.Dispose()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+            transfer.Dispose()
+        End Try
+    End Sub
+
     Private Shared Function Stamp(ByVal o As Object) As String
         Return CDate(o).ToString("s")
     End Function

@@ -260,6 +260,7 @@ Public Class RecordTests
         Assert.False(tc.UseFTP.Value)
         Assert.Equal("/srv/other", tc.NetworkPath.Value)
         Assert.Equal("OTHER", tc.CashDeskCode.Value)
+        Assert.False(GTransmissionConfig.FindForDestination(shop, Nothing, New GTransmissionConfig))
     End Sub
 
     <Fact>
@@ -278,8 +279,8 @@ Public Class RecordTests
 
     <Fact>
     Public Sub CashDeskListsCarryTheTransmissionMethodOfTheirConfig()
-        inst.GData("INSERT INTO CashDesk (CompanyCode, Code, Label, NetworkPath) VALUES ('CL', 'M', 'Master', NULL), ('CL', 'A', 'Desk A', NULL), ('CL', 'B', 'Desk B', '/srv/b'), ('CL', 'X', 'Desk X', NULL), ('CL', 'Y', 'Desk Y', NULL)")
-        inst.GData("INSERT INTO Transmission (CompanyCode, Code, TFunction, Master_CompanyCode, Master_Code) VALUES ('CL', 'A', 2, 'CL', 'M'), ('CL', 'B', 2, 'CL', 'M'), ('CL', 'X', 1, 'CL', 'M')")
+        inst.GData("INSERT INTO CashDesk (CompanyCode, Code, Label, NetworkPath) VALUES ('CL', 'M', 'Master', NULL), ('CL', 'A', 'Desk A', NULL), ('CL', 'B', 'Desk B', '/srv/b'), ('CL', 'X', 'Desk X', NULL), ('CL', 'Y', 'Desk Y', NULL), ('CL', 'Z', 'Desk Z', NULL)")
+        inst.GData("INSERT INTO Transmission (CompanyCode, Code, TFunction, Master_CompanyCode, Master_Code) VALUES ('CL', 'A', 2, 'CL', 'M'), ('CL', 'B', 2, 'CL', 'M'), ('CL', 'X', 1, 'CL', 'M'), ('CL', 'Z', 2, 'CL', 'M')")
         For Each kv In {Tuple.Create("A", GDeclaration.ECurrentTransmission.ECTModem), Tuple.Create("X", GDeclaration.ECurrentTransmission.ECTMail)}
             Dim tc As New GTransmissionConfig
             tc.CompanyCode.Value = "CL"
@@ -290,7 +291,7 @@ Public Class RecordTests
 
         Dim gd As New GCollectionGCashDeskList
         Assert.True(GT.GetGDCashDesks(S("CL"), S("M"), gd))
-        Assert.Equal({"A:ECTModem:Desk A", "B:ECTNetwork:Desk B"},
+        Assert.Equal({"A:ECTModem:Desk A", "B:ECTNetwork:Desk B", "Z:ECTNone:Desk Z"},
                      gd.Cast(Of GCashDeskList).Select(Function(c) c.CashDeskCode.Value & ":" & c.TMethod.ToString() & ":" & c.CashDeskLabel.Value).ToArray())
 
         Dim all As New GCollectionGCashDeskList

@@ -36,6 +36,15 @@ Public Class StartTests
             If GT.Init() Then Return ""
             Return GT.Error.ToString()
         End Function
+
+        ''' <summary>A failed Init, then the missing GTransmission.ini put in place and Init again; the DSN it opened.</summary>
+        Public Function InitAgain(ByVal settingsFile As String, ByVal iniFile As String) As String
+            If Init(settingsFile) = "" Then Return "first Init did not fail"
+            File.Copy(Path.Combine(TestInstall.RepoRoot, "src", "Install", "LocalIni", "GTransmission.ini"), iniFile)
+            Dim GT = New GTransmission.GTGlobal().GT
+            If Not GT.Init() Then Return GT.Error.ToString()
+            Return GT.DSN
+        End Function
     End Class
 
     Private Shared Function InitElsewhere(ByVal settingsFile As String) As String
@@ -55,5 +64,6 @@ Public Class StartTests
         File.Move(noIni.P("Data", "INI", "GSeason.old"), noIni.P("Data", "INI", "GSeason.ini"))
         msg = InitElsewhere(noIni.SettingsFile)
         Assert.Contains("GTransmission.ini", msg)
+        Assert.Equal("GTransmission", TestInstall.Elsewhere(Function(fs As FreshStart) fs.InitAgain(noIni.SettingsFile, noIni.P("Local", "LocalIni", "GTransmission.ini"))))
     End Sub
 End Class
