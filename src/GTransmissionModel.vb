@@ -308,11 +308,11 @@ DataError:
         Dim TMFile As GTransmissionModelFile
         Dim objDrive As New GBasic.GDrive
 
-        ' Databases are disconnected so their files can be read while zipping. Every path after
-        ' the archive call reconnects them.
+        ' Databases are disconnected so their files can be read while zipping. Every way out of
+        ' this function reconnects them.
         DisconnectDataBases()
 
-        If Not GBasic.GBasicFile.DeleteFile(strZipFile) Then Return False
+        If Not GBasic.GBasicFile.DeleteFile(strZipFile) Then GoTo EndError
         Dim item As String
         For Each TMFile In collFiles
             item = TMFile.LocalDir & "\" & TMFile.FileName

@@ -85,6 +85,14 @@ Public Class TestInstall
         End Try
     End Function
 
+    ''' <summary>Sets or clears a file's immutable attribute (chattr), which even root cannot delete past.</summary>
+    Public Shared Sub Immutable(ByVal file As String, ByVal locked As Boolean)
+        Using p = Process.Start(New ProcessStartInfo("chattr", If(locked, "+i ", "-i ") & """" & file & """") With {.UseShellExecute = False})
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+    End Sub
+
     ''' <summary>Runs a script of statements separated by ";" on an SQLite file (created if missing).</summary>
     Public Shared Sub RunScript(ByVal dbFile As String, ByVal script As String)
         Using cn As New SqliteConnection("Data Source=" & dbFile & ";Pooling=False")

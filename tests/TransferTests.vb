@@ -147,6 +147,23 @@ Public Class TransferTests
     End Sub
 
     <Fact>
+    Public Sub SendDiskThatCannotDeleteThePreviousArchiveReconnectsTheDatabases()
+        Dim inst = TestInstall.Current
+        Put(inst.P("Data", "T4Lock", "a.txt"), "a")
+        Put(inst.P("Drive", "T4L.g7data"), "old")
+        Dim tm = Model("T4L", "Label=Locked", "file=GPATH\T4Lock\*.txt")
+        TestInstall.Immutable(inst.P("Drive", "T4L.g7data"), True)
+        Try
+            Assert.False(tm.SendDisk())
+        Finally
+            TestInstall.Immutable(inst.P("Drive", "T4L.g7data"), False)
+        End Try
+        Dim rs As GBasic.GMDBResultSet = Nothing, n As Integer
+        Assert.True(GData.GDataProxy.ExecuteQueryWithResult("SELECT Code FROM CashDesk", rs, n))
+        Assert.Equal("old", IO.File.ReadAllText(inst.P("Drive", "T4L.g7data")))
+    End Sub
+
+    <Fact>
     Public Sub ReceiveDiskCopiesEachRootOverTheLocalOne()
         Dim inst = TestInstall.Current
         MakeArchive(inst.P("Drive", "T4R.g7data"), TestInstall.Season, "GPATH/T4Recv/r.txt", "G7PATH/T4Recv/g.txt", "GSHAREDPATH/T4Recv/s.txt")
