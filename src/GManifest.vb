@@ -52,13 +52,15 @@ Public Class GManifest
     ''' returns False.
     ''' </summary>
     Public Function Save(ByVal path As String) As Boolean
+        Dim fileStream As IO.FileStream = Nothing
         Try
             Dim xmlSerializer As New Xml.Serialization.XmlSerializer(GetType(GManifest))
-            Dim fileStream As New IO.FileStream(path, IO.FileMode.Create)
+            fileStream = New IO.FileStream(path, IO.FileMode.Create)
             xmlSerializer.Serialize(fileStream, Me)
             fileStream.Close()
             Return True
         Catch ex As Exception
+            If fileStream IsNot Nothing Then fileStream.Close()
             MyGBasic.Error.InitWithString("Error saving manifest: " & ex.Message, GBasic.GDeclaration.EErrorLevel.onuErrorLevelFunctional, System.Reflection.MethodBase.GetCurrentMethod().Name, Me.GetType().Name, path, ex.ToString)
             Return False
         End Try

@@ -524,6 +524,7 @@ l0:
     Private Function SendFileByMail(ByVal LocalFile As String, ByVal RemoteFile As String) As Boolean
         Dim fileinfo As New System.IO.FileInfo(LocalFile)
         Dim _mm As MailMessage = Nothing
+        Dim sc As SmtpClient = Nothing
 
         Try
             ' The recipient is the configured NetworkPath, which holds an e-mail address in this
@@ -535,7 +536,7 @@ l0:
 
             _mm.Attachments.Add(New Attachment(LocalFile))
 
-            Dim sc = New SmtpClient(GTI.ConfigMail.SmtpServer)
+            sc = New SmtpClient(GTI.ConfigMail.SmtpServer)
 
             ' A negative port keeps the SmtpClient default.
             If GTI.ConfigMail.SmtpPort >= 0 Then
@@ -559,6 +560,9 @@ l0:
             ' Disposing the message also disposes its attachment, which releases the local file.
             If Not _mm Is Nothing Then
                 _mm.Dispose()
+            End If
+            If Not sc Is Nothing Then
+                sc.Dispose()
             End If
         End Try
 

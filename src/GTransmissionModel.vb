@@ -427,8 +427,8 @@ EndError:
         Catch
         End Try
         Try
-            File.Delete(ManifestFullPath)
             File.Delete(ZipFullPath)
+            File.Delete(ManifestFullPath)
         Catch
         End Try
     End Sub
