@@ -2,9 +2,9 @@ Option Strict Off
 Option Explicit On
 Public Class GMAccountSQLPE
     ''' <summary>
-    ''' Builds the transfer database from the model file and fills it with the sessions of the date
-    ''' range and their child rows. Returns EFROk, EFRNoCashStatesValidated when the company has no
-    ''' matching session, or EFRBasicError on any failed step.
+    ''' Builds the transfer database from the model file and fills it with the company's sessions of
+    ''' the date range and their child rows. Returns EFROk, EFRNoCashStatesValidated when the company
+    ''' has no matching session, or EFRBasicError on any failed step.
     ''' </summary>
     Public Function CreatePartialExportBase(ByRef p_companyCode As GBasic.GBString, ByRef pd_startDate As GBasic.GBDate, ByRef pd_endDate As GBasic.GBDate) As GDeclaration.EFunctionReturn
         Dim lb_ret As Boolean 'Function call result
@@ -66,6 +66,7 @@ Public Class GMAccountSQLPE
             ' Delete on it.
             lo_PartialTransDate.InitAccess("_TMP", GBasicGBGlobal_definst.GB.G7Path & "\Model\PartialDataTransfer\GImportExport.mdb")
             lb_ret = lo_PartialTransDate.AddNew(False)
+            If Not lb_ret Then GoTo ExitFunction
             ' GMDB is opened through the DSN name, so it needs the DSN that AddNew just created.
             lo_MDBExport.Init(lo_PartialTransDate.Name)
         End If
@@ -76,7 +77,8 @@ Public Class GMAccountSQLPE
 
         ' -- cashState
         ls_sql = "SELECT * FROM CashState" & _
-                 " WHERE AccountingDate >= " & pd_startDate.DateVBtoSQL(GAccountGAGlobal_definst.GA.BaseType)
+                 " WHERE CompanyCode" & p_companyCode.VBtoSQLEgal
+        ls_sql = ls_sql & " AND AccountingDate >= " & pd_startDate.DateVBtoSQL(GAccountGAGlobal_definst.GA.BaseType)
         ls_sql = ls_sql & " AND AccountingDate <= " & pd_endDate.DateVBtoSQL(GAccountGAGlobal_definst.GA.BaseType)
         ' Access has no bitwise AND. There, integer division by 64 followed by mod 2 isolates bit
         ' 6 instead. For Status 200, 200 \ 64 = 3 and 3 mod 2 = 1, so the row is kept. For Status
@@ -88,8 +90,7 @@ Public Class GMAccountSQLPE
             ls_sql = ls_sql & " AND Status & " & 64 & "= " & 64
         End If
 
-        ' Exported sessions are chosen by date range and bit 6. The company code does not appear
-        ' in this filter.
+        ' Exported sessions are chosen by company, date range and bit 6.
         lb_ret = GAccountGAGlobal_definst.GA.ExecuteQueryWithResult(ls_sql, lo_rdocashState, ll_nbOfCashState)
         If Not lb_ret Then GoTo ExitFunction
 
@@ -98,7 +99,8 @@ Public Class GMAccountSQLPE
 
         ' Mise à jour de la requete de récupération des cashstate pour toutes les tables filles
         ls_cashStateInternalRefSQLIN = "(SELECT InternalRef FROM CashState" & _
-                 " WHERE AccountingDate >= " & pd_startDate.DateVBtoSQL(GAccountGAGlobal_definst.GA.BaseType)
+                 " WHERE CompanyCode" & p_companyCode.VBtoSQLEgal
+        ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND AccountingDate >= " & pd_startDate.DateVBtoSQL(GAccountGAGlobal_definst.GA.BaseType)
         ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND AccountingDate <= " & pd_endDate.DateVBtoSQL(GAccountGAGlobal_definst.GA.BaseType)
         If GAccountGAGlobal_definst.GA.BaseType = GBasic.GDeclaration.EDBDriverType.EDBTAccess Then
             ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND (Status \ " & 64 & ") mod 2 = 1" '1/64 => 64 = 2^6 => exportée

@@ -157,14 +157,20 @@ Public Class GMAccountSQLPI
             ' fail.
             If Trim(CurrentTransSet.Fields("CompanyCode").Value) <> p_companyCode.Value Then
               UpdateFromGImportExport = EFunctionReturn.EFRWrongCompanyCode
+              Call CurrentTransSet.Close()
+              TmpCFG.Dispose()
               Exit Function
             End If
             If Trim(CurrentTransSet.Fields("SeasonCode").Value) <> GB.ActiveSeasonCode Then
               UpdateFromGImportExport = EFunctionReturn.EFRWrongSeasonCode
+              Call CurrentTransSet.Close()
+              TmpCFG.Dispose()
               Exit Function
             End If
             If Trim(CurrentTransSet.Fields("G7Version").Value) <> CurrentVersion Then
               UpdateFromGImportExport = EFunctionReturn.EFRWrongG7Version
+              Call CurrentTransSet.Close()
+              TmpCFG.Dispose()
               Exit Function
             End If
           End If
@@ -178,6 +184,7 @@ Public Class GMAccountSQLPI
           bGood = GA.BeginTransaction
           If bGood = False Then
             UpdateFromGImportExport = EFunctionReturn.EFRBasicError
+            TmpCFG.Dispose()
             Exit Function
           End If
           If bGood = True Then
@@ -432,10 +439,10 @@ Public Class GMAccountSQLPI
           End If
           ' The function returns EFRBasicError here if the merge transaction cannot start or if
           ' any copy failed. The tmp tables are not dropped on this path; the DropTmpTable call at
-          ' 126 removes them on the next import. TmpCFG is disposed only on the success path at
-          ' 358.
+          ' 126 removes them on the next import. TmpCFG is disposed here as well.
           If bGood = False Then
             UpdateFromGImportExport = EFunctionReturn.EFRBasicError
+            TmpCFG.Dispose()
             Exit Function
           End If
           If bGood = True Then
@@ -787,6 +794,7 @@ Public Class GMAccountSQLPI
             querystring = querystring & " ON S.CashState_CompanyCode = tmp_Stock.CashState_CompanyCode"
             querystring = querystring & " AND S.CashState_InternalRef = tmp_Stock.CashState_InternalRef"
             querystring = querystring & " AND S.PaperCompanyCode = tmp_Stock.PaperCompanyCode"
+            querystring = querystring & " AND S.PaperCode = tmp_Stock.PaperCode"
             querystring = querystring & " AND S.InternalRef = tmp_Stock.InternalRef"
             querystring = querystring & " WHERE S.InternalRef IS NULL"
             bGood = GA.ExecuteQuery(querystring)
@@ -824,6 +832,7 @@ Public Class GMAccountSQLPI
             querystring = querystring & " AND P.CashState_InternalRef = tmp_PaperManagement.CashState_InternalRef"
             querystring = querystring & " AND P.PaperCompanyCode = tmp_PaperManagement.PaperCompanyCode"
             querystring = querystring & " AND P.PaperCode = tmp_PaperManagement.PaperCode"
+            querystring = querystring & " AND P.InternalRef = tmp_PaperManagement.InternalRef"
             querystring = querystring & " WHERE P.CashState_InternalRef IS NULL"
             bGood = GA.ExecuteQuery(querystring)
           End If
@@ -1203,6 +1212,7 @@ Public Class GMAccountSQLPI
     ' Every path that neither returned EFROk nor exited with a specific code ends here. This
     ' includes a failed Init of GImportExport.mdb, a failed version or OwnerCompany query, and any
     ' failed merge step.
+    TmpCFG.Dispose()
     UpdateFromGImportExport = EFunctionReturn.EFRBasicError
   End Function
 

@@ -64,8 +64,15 @@ Public Class AccountingTransferTests
         Row(Sender, "PaymentOperation", "CompanyCode", "C1", "CashState_InternalRef", "CS1", "InternalRef", "PO1", "Amount", 12.5, "OperationDate", SqlDate(Today.AddDays(-3).AddHours(10.25)))
         Row(Sender, "Stock", "CashState_CompanyCode", "C1", "CashState_InternalRef", "CS3", "PaperCompanyCode", "C1", "PaperCode", "PAPER", "InternalRef", "ST1", "StartNum", 1, "EndNum", 50)
         Row(Sender, "SaleCancel", "SCashState_InternalRef", "CS1", "SaleInternalRef", "SO1", "CCashState_InternalRef", "CS3", "CancelInternalRef", "SC1", "NumTicket", 7)
+        ' Another paper code (Stock) and another internal ref (PaperManagement) beside a live row.
+        Row(Sender, "Stock", "CashState_CompanyCode", "C1", "CashState_InternalRef", "CS3", "PaperCompanyCode", "C1", "PaperCode", "PAPER2", "InternalRef", "ST1", "EndNum", 80)
+        Row(Sender, "PaperManagement", "CashState_CompanyCode", "C1", "CashState_InternalRef", "CS3", "PaperCompanyCode", "C1", "PaperCode", "PAPER", "InternalRef", "PM2", "EndNum", 20)
+        ' Another company's session in the same range, with a child row: not in C1's export.
+        Row(Sender, "CashState", "CompanyCode", "C2", "InternalRef", "CS9", "Status", 64, "AccountingDate", SqlDate(Today.AddDays(-3)))
+        Row(Sender, "SaleOperation", "CompanyCode", "C2", "CashState_InternalRef", "CS9", "InternalRef", "SO9")
         CashState(Receiver, "CS3", 64, Today.AddDays(-2), "OLD", 1)
         Row(Receiver, "Stock", "CashState_CompanyCode", "C1", "CashState_InternalRef", "CS3", "PaperCompanyCode", "C1", "PaperCode", "PAPER", "InternalRef", "ST1", "StartNum", 1, "EndNum", 10)
+        Row(Receiver, "PaperManagement", "CashState_CompanyCode", "C1", "CashState_InternalRef", "CS3", "PaperCompanyCode", "C1", "PaperCode", "PAPER", "InternalRef", "PM1", "EndNum", 10)
 
         ' Round 1: first export (PartialTransDate added), imported from the local WorkTrans folder.
         Dim zip1 = inst.P("Data", "WorkTrans", "GAExp001.zip")
@@ -81,7 +88,10 @@ Public Class AccountingTransferTests
         Assert.Equal(12.5, Sql(Receiver, "SELECT Amount FROM SaleOperation WHERE InternalRef = 'SO1'"))
         Assert.Equal("F001", Sql(Receiver, "SELECT Invoice_Code FROM SaleOperationInvoice WHERE SaleOperation_InternalRef = 'SO1'"))
         Assert.Equal(Today.AddDays(-3).AddHours(10.25), Sql(Receiver, "SELECT OperationDate FROM PaymentOperation WHERE InternalRef = 'PO1'"))
-        Assert.Equal(50L, Sql(Receiver, "SELECT EndNum FROM Stock WHERE InternalRef = 'ST1'"))
+        Assert.Equal(50L, Sql(Receiver, "SELECT EndNum FROM Stock WHERE InternalRef = @p0 AND PaperCode = @p1", "ST1", "PAPER"))
+        Assert.Equal(80L, Sql(Receiver, "SELECT EndNum FROM Stock WHERE PaperCode = @p0", "PAPER2"))
+        Assert.Equal(20L, Sql(Receiver, "SELECT EndNum FROM PaperManagement WHERE InternalRef = @p0", "PM2"))
+        Assert.Equal(0L, Sql(Receiver, "SELECT COUNT(*) FROM SaleOperation WHERE CompanyCode = @p0", "C2"))
         Assert.Equal(1L, Sql(Receiver, "SELECT COUNT(*) FROM SaleCancel WHERE NumTicket = 7"))
         Assert.Equal(0L, Sql(Receiver, "SELECT COUNT(*) FROM sqlite_master WHERE name LIKE 'tmp_%'"))
 
@@ -124,8 +134,8 @@ Public Class AccountingTransferTests
         Return CDate(o).ToString("s")
     End Function
 
-    Private Shared Function Sql(ByVal db As String, ByVal statement As String) As Object
-        Return TestInstall.Sql(db, statement)
+    Private Shared Function Sql(ByVal db As String, ByVal statement As String, ByVal ParamArray args() As Object) As Object
+        Return TestInstall.Sql(db, statement, args)
     End Function
     ''' <summary>The import's WorkTrans differs from Worktrans only by case; removed so that it is one folder again.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
