@@ -94,6 +94,7 @@ Imports GBasic
             ' Dispose and Delete so the DSN is removed.
             GDSN_destinationPartial.InitAccess("_TMP", GBasicGBGlobal_definst.GB.G7Path & "\Model\PartialDataTransfer\GImportExport.mdb")
             b_result = GDSN_destinationPartial.AddNew()
+            If b_result = False Then GoTo EndFunction
             GDB_dbPartial.Init(GDSN_destinationPartial.Name)
         End If
 
@@ -103,7 +104,8 @@ Imports GBasic
         'EXPORT From Ginvoicing
         '-----------------------------------------------------------------------------------------
         'data Invoice
-        s_sqlstring = "SELECT * FROM Invoice WHERE ValidationDate >= " & pd_startDate.DateVBtoSQL(GInvoicingGIGlobal_definst.GI.BaseType)
+        s_sqlstring = "SELECT * FROM Invoice WHERE CompanyCode" & p_companyCode.VBtoSQLEgal()
+        s_sqlstring = s_sqlstring & " AND ValidationDate >= " & pd_startDate.DateVBtoSQL(GInvoicingGIGlobal_definst.GI.BaseType)
         s_sqlstring = s_sqlstring & " AND ValidationDate <= " & pd_endDate.DateVBtoSQL(GInvoicingGIGlobal_definst.GI.BaseType)
         s_sqlstring = s_sqlstring & " AND Status =" & GDeclaration.EInvoiceStatus.EISValidated
         b_result = GInvoicingGIGlobal_definst.GI.ExecuteQueryWithResult(s_sqlstring, RS, i)
@@ -111,16 +113,18 @@ Imports GBasic
 
         'Copy Data
         b_result = GGlobal.GTI.CopyDataForPartialTrans("Ginvoicing", "Invoice", RS, GDB_dbPartial)
+        If b_result = False Then GoTo EndFunction
 
         'data Invoice List
-        s_sqlstring = "SELECT Code FROM Invoice WHERE ValidationDate >= " & pd_startDate.DateVBtoSQL(GInvoicingGIGlobal_definst.GI.BaseType)
+        s_sqlstring = "SELECT Code FROM Invoice WHERE CompanyCode" & p_companyCode.VBtoSQLEgal()
+        s_sqlstring = s_sqlstring & " AND ValidationDate >= " & pd_startDate.DateVBtoSQL(GInvoicingGIGlobal_definst.GI.BaseType)
         s_sqlstring = s_sqlstring & " AND ValidationDate <= " & pd_endDate.DateVBtoSQL(GInvoicingGIGlobal_definst.GI.BaseType)
         s_sqlstring = s_sqlstring & " AND Status =" & GDeclaration.EInvoiceStatus.EISValidated
         b_result = GInvoicingGIGlobal_definst.GI.ExecuteQueryWithResult(s_sqlstring, RS, i)
         If b_result = False Then GoTo EndFunction
         ' Builds the IN list shared by every linked-table query, as (a,b,...) with each code
         ' written by VBtoSQL. It is never "()": the earlier check found at least one matching
-        ' invoice, and this query has one filter fewer.
+        ' invoice, with the same filter.
         s_masterInvoice = "("
         Dim bFirstInvoiceList As Boolean = True
         Dim s_invoice As New GBasic.GBString
@@ -238,6 +242,7 @@ Imports GBasic
 
         'Copy Data
         b_result = GGlobal.GTI.CopyDataForPartialTrans("Gaccount", "PaymentOperation", RS, GDB_dbPartial)
+        If b_result = False Then GoTo EndFunction
 
         '----------------------------------------------------------------------
 
@@ -259,6 +264,7 @@ Imports GBasic
         If b_result = False Then GoTo EndFunction
         'Copy Data
         b_result = GGlobal.GTI.CopyDataForPartialTrans("Gaccount", "SaleOperation", RS, GDB_dbPartial)
+        If b_result = False Then GoTo EndFunction
         '----------------------------------------------------------------------
 
         ' - SaleOperationDiscountInvoice

@@ -177,6 +177,7 @@ Imports GBasic.GDeclaration
                     l_SQL = "SELECT * FROM OwnerCompany IN " & l_Path.VBtoSQL
 
                     bFind = TmpBase.ExecuteQueryWithResult(l_SQL, lSrcDesc, lNbOfRecords)
+                    If Not bFind Then GoTo abort
                     ' When the package's OwnerCompany table has no row, the company, season and
                     ' version checks below are skipped and the import continues. When it has rows,
                     ' only the first row is compared.
@@ -270,14 +271,15 @@ Imports GBasic.GDeclaration
                                                                             If bFind Then
                                                                                 ' The empty tmp tables are committed before any data
                                                                                 ' goes into them, invoicing first, then accounting.
-                                                                                ' From here up to the second BeginTransaction, a
+                                                                                ' A failed commit goes to rollback. After both
+                                                                                ' commits and up to the second BeginTransaction, a
                                                                                 ' failure jumps straight to abort. That path ends no
                                                                                 ' transaction and leaves the tmp tables in place
                                                                                 ' until the next import drops them.
                                                                                 bFind = GInvoicingGIGlobal_definst.GI.EndTransaction(True)
-                                                                                If Not bFind Then GoTo abort
+                                                                                If Not bFind Then GoTo rollback
                                                                                 bFind = GAccountGAGlobal_definst.GA.EndTransaction(True)
-                                                                                If Not bFind Then GoTo abort
+                                                                                If Not bFind Then GoTo rollback
 
                                                                                 ' One recordset variable is reused for all thirteen
                                                                                 ' package tables. Each query replaces the previous
@@ -369,13 +371,13 @@ Imports GBasic.GDeclaration
                                                                                 bFind = GGlobal.GTI.CopyDataFromPartialTrans(lDestDesc, "GAccount", "tmp_OrderOperationDiscountInvoice")
                                                                                 If Not bFind Then GoTo abort
                                                                                 ' A second transaction pair covers the merge itself,
-                                                                                ' again opened accounting first. From here a failed
-                                                                                ' statement goes to rollback, which ends both
-                                                                                ' transactions with bFind false.
+                                                                                ' again opened accounting first. From the invoicing
+                                                                                ' BeginTransaction on, a failure goes to rollback,
+                                                                                ' which ends both transactions with bFind false.
                                                                                 bFind = GAccountGAGlobal_definst.GA.BeginTransaction
                                                                                 If Not bFind Then GoTo abort
                                                                                 bFind = GInvoicingGIGlobal_definst.GI.BeginTransaction()
-                                                                                If Not bFind Then GoTo abort
+                                                                                If Not bFind Then GoTo rollback
 
 
                                                                                 bValue.Value = False
@@ -945,8 +947,9 @@ Imports GBasic.GDeclaration
 
                                                                                 ' Accounting is ended first, then invoicing. bFind
                                                                                 ' is true at this point on every path that reaches
-                                                                                ' it.
-                                                                                GAccountGAGlobal_definst.GA.EndTransaction(bFind)
+                                                                                ' it. A failed accounting commit goes to rollback.
+                                                                                bFind = GAccountGAGlobal_definst.GA.EndTransaction(bFind)
+                                                                                If Not bFind Then GoTo rollback
                                                                                 bFind = GInvoicingGIGlobal_definst.GI.EndTransaction(bFind)
                                                                                 If Not bFind Then GoTo abort
 
@@ -970,12 +973,16 @@ Imports GBasic.GDeclaration
                                     End If
                                 End If
                             End If
-' This is reached in two ways: by GoTo from any merge statement that fails, or by falling out of
-' the nested Ifs when creating a tmp table fails. On both routes bFind is false when it is passed
-' to EndTransaction. Execution then continues into abort.
+' This is reached in two ways: by GoTo from a failed commit, the failed second invoicing
+' BeginTransaction or any merge statement that fails, or by falling out of the nested Ifs when
+' creating a tmp table fails. On both routes bFind is false when it is passed to EndTransaction.
+' Execution then continues into abort.
 rollback:
                             GAccountGAGlobal_definst.GA.EndTransaction(bFind)
                             GInvoicingGIGlobal_definst.GI.EndTransaction(bFind)
+                        Else
+                            ' The invoicing transaction did not start; the accounting one is ended.
+                            GAccountGAGlobal_definst.GA.EndTransaction(False)
                         End If
                     End If
                 End If

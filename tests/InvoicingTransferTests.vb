@@ -51,6 +51,9 @@ Public Class InvoicingTransferTests
         Row(SendGI, "InvoiceVoucher", "CompanyCode", "C1", "Invoice_Code", "FA2", "Voucher", "V7")
         Row(SendGA, "SaleOperation", "CompanyCode", "C1", "CashState_InternalRef", "CS1", "InternalRef", "SO1", "Amount", 100, "BInvoice", 1)
         Row(SendGA, "SaleOperationInvoice", "SaleOperation_CompanyCode", "C1", "SaleOperation_CashStateRef", "CS1", "SaleOperation_InternalRef", "SO1", "Invoice_CompanyCode", "C1", "Invoice_Code", "FA1")
+        ' Another company's validated invoice in the range, with a detail row: not in C1's export.
+        Row(SendGI, "Invoice", "CompanyCode", "C2", "Code", "FB7", "Status", 1, "ValidationDate", SqlDate(Today.AddDays(-1)))
+        Row(SendGI, "InvoiceDetail", "CompanyCode", "C2", "Invoice_Code", "FB7", "Num", 1)
         Invoice(RecvGI, "FA2", 1, Today.AddDays(-1), 40, "old", 1)
         Row(RecvGA, "SaleOperation", "CompanyCode", "C1", "CashState_InternalRef", "CS1", "InternalRef", "SO1", "Amount", 90, "BInvoice", 0)
 
@@ -77,6 +80,7 @@ Public Class InvoicingTransferTests
         Assert.Equal("new|50.0|0", TestInstall.Sql(RecvGI, "SELECT Comment || '|' || InvoiceAmount || '|' || BAlreadySent FROM Invoice WHERE Code = 'FA2'"))
         Assert.Equal(Today.AddDays(-2).AddHours(9), TestInstall.Sql(RecvGI, "SELECT OperationDate FROM InvoiceDetail WHERE Invoice_Code = 'FA1' AND Num = 1"))
         Assert.Equal(1L, TestInstall.Sql(RecvGI, "SELECT COUNT(*) FROM SalePaymentDetail WHERE Invoice_Code = 'FA1'"))
+        Assert.Equal(0L, TestInstall.Sql(RecvGI, "SELECT COUNT(*) FROM InvoiceDetail WHERE CompanyCode = @p0", "C2"))
         Assert.Equal("V7", TestInstall.Sql(RecvGI, "SELECT Voucher FROM InvoiceVoucher WHERE Invoice_Code = 'FA2'"))
         Assert.Equal("100.0|1", TestInstall.Sql(RecvGA, "SELECT Amount || '|' || BInvoice FROM SaleOperation WHERE InternalRef = 'SO1'"))
         Assert.Equal("FA1", TestInstall.Sql(RecvGA, "SELECT Invoice_Code FROM SaleOperationInvoice WHERE SaleOperation_InternalRef = 'SO1'"))
@@ -99,6 +103,13 @@ Public Class InvoicingTransferTests
         Invoice(SendGI, "FB1", 1, Today.AddDays(-1), 10, "", 0)
         Assert.Equal(EFunctionReturn.EFRInvoicesNotConsecutive, GT.CreateInvoicingPEBase(C1, start, [end], True))
 
+        ' A model file that lacks a table to copy (invoices, then payment operations).
+        TestInstall.Sql(inst.P("G7", "modeldb", "Ginvoicing.mdb"), "DROP TABLE Invoice")
+        Assert.Equal(EFunctionReturn.EFRBasicError, GT.CreateInvoicingPEBase(C1, start, [end], False))
+        CreateDb(inst.P("G7", "modeldb", "Ginvoicing.mdb"), InvoiceSchema)
+        TestInstall.Sql(inst.P("G7", "modeldb", "Gaccount.mdb"), "DROP TABLE PaymentOperation")
+        Assert.Equal(EFunctionReturn.EFRBasicError, GT.CreateInvoicingPEBase(C1, start, [end], False))
+
         ' No archive on the drive, then an archive of another season.
         Dim abortFile As String = ""
         UseDatabases(RecvGI, RecvGA)
@@ -109,6 +120,11 @@ Public Class InvoicingTransferTests
         Assert.True(GT.BasicZipImportExport("", inst.P("Drive", "GIExp009.zip"), False))
         Assert.Equal(EFunctionReturn.EFRWrongSeasonCode, GT.ImportBaseInInvoicing(ETransMode.ETModeDisk, C1, abortFile))
         Assert.EndsWith("GIExp009.zip", abortFile)
+
+        ' An archive without OwnerCompany.
+        CreateDb(xfer, InvoiceSchema)
+        Assert.True(GT.BasicZipImportExport("", inst.P("Data", "WorkTrans", "GIExp010.zip"), False))
+        Assert.Equal(EFunctionReturn.EFRBasicError, GT.ImportBaseInInvoicing(ETransMode.ETModeLocal, C1, abortFile))
     End Sub
     ''' <summary>The import's WorkTrans differs from Worktrans only by case; removed so that it is one folder again.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
