@@ -470,7 +470,7 @@ Public Class GGTransmission
                             ' written as NULL.
                             Case DAO.DataTypeEnum.dbMemo
                                 pstr_Values = pstr_Values & "NULL"
-                            Case DAO.DataTypeEnum.dbOLE, DAO.DataTypeEnum.dbVarBinary, DAO.DataTypeEnum.dbBinary, DAO.DataTypeEnum.dbLongBinary
+                            Case DAO.DataTypeEnum.dbVarBinary, DAO.DataTypeEnum.dbBinary, DAO.DataTypeEnum.dbLongBinary
                                 pstr_Values = pstr_Values & "NULL"
                         End Select
                     Else
@@ -682,7 +682,7 @@ Public Class GGTransmission
                                 End If
                             Case DAO.DataTypeEnum.dbMemo
                                 pstr_Values = pstr_Values & "NULL"
-                            Case DAO.DataTypeEnum.dbOLE, DAO.DataTypeEnum.dbVarBinary, DAO.DataTypeEnum.dbBinary, DAO.DataTypeEnum.dbLongBinary
+                            Case DAO.DataTypeEnum.dbVarBinary, DAO.DataTypeEnum.dbBinary, DAO.DataTypeEnum.dbLongBinary
                                 pstr_Values = pstr_Values & "NULL"
                         End Select
                     Else

@@ -83,7 +83,7 @@ Public Class GMAccountSQLPE
         ' Access has no bitwise AND. There, integer division by 64 followed by mod 2 isolates bit
         ' 6 instead. For Status 200, 200 \ 64 = 3 and 3 mod 2 = 1, so the row is kept. For Status
         ' 130, 130 \ 64 = 2 and 2 mod 2 = 0, so it is skipped.
-        If GAccountGAGlobal_definst.GA.BaseType = GBasic.GDeclaration.EDBDriverType.EDBTAccess Then
+        If GAccountGAGlobal_definst.GA.BaseType = GBasic.GDeclaration.EDBDriverType.EDBDTAccess Then
             ls_sql = ls_sql & " AND (Status \ " & 64 & ") mod 2 = 1" '1/64 => 64 = 2^6 => exportée
         Else
             ' Other drivers test bit 6 directly with a bitwise AND.
@@ -102,7 +102,7 @@ Public Class GMAccountSQLPE
                  " WHERE CompanyCode" & p_companyCode.VBtoSQLEgal
         ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND AccountingDate >= " & pd_startDate.DateVBtoSQL(GAccountGAGlobal_definst.GA.BaseType)
         ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND AccountingDate <= " & pd_endDate.DateVBtoSQL(GAccountGAGlobal_definst.GA.BaseType)
-        If GAccountGAGlobal_definst.GA.BaseType = GBasic.GDeclaration.EDBDriverType.EDBTAccess Then
+        If GAccountGAGlobal_definst.GA.BaseType = GBasic.GDeclaration.EDBDriverType.EDBDTAccess Then
             ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND (Status \ " & 64 & ") mod 2 = 1" '1/64 => 64 = 2^6 => exportée
         Else
             ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND Status & " & 64 & "= " & 64

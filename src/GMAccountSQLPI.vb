@@ -453,7 +453,7 @@ Public Class GMAccountSQLPI
             ' key columns must stay identical in both blocks and in the INSERT below. A row the
             ' UPDATE misses but the INSERT matches would be neither updated nor inserted.
             querystring = "UPDATE CashState"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_CashState"
               querystring = querystring & " ON (CashState.CompanyCode = tmp_CashState.CompanyCode)"
               querystring = querystring & " AND (CashState.InternalRef = tmp_CashState.InternalRef)"
@@ -476,7 +476,7 @@ Public Class GMAccountSQLPI
             ' the current driver; the value is not taken from the export. Rows added by the INSERT
             ' below keep whatever BAlreadySent value came in tmp_CashState.
             querystring = querystring & ", CashState.BAlreadySent = " & CashStateCanBeTransmitted.VBtoSQL(GA.BaseType)
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_CashState"
               querystring = querystring & " WHERE (CashState.CompanyCode = tmp_CashState.CompanyCode)"
               querystring = querystring & " AND (CashState.InternalRef = tmp_CashState.InternalRef)"
@@ -505,7 +505,7 @@ Public Class GMAccountSQLPI
             ' written parent first. The same order holds below: operations before their MoreInfo
             ' and invoice rows.
             querystring = "UPDATE PaymentOperation"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_PaymentOperation"
               querystring = querystring & " ON (PaymentOperation.CompanyCode = tmp_PaymentOperation.CompanyCode)"
               querystring = querystring & " AND (PaymentOperation.CashState_InternalRef = tmp_PaymentOperation.CashState_InternalRef)"
@@ -525,7 +525,7 @@ Public Class GMAccountSQLPI
             querystring = querystring & ", PaymentOperation.Voucher = tmp_PaymentOperation.Voucher"
             querystring = querystring & ", PaymentOperation.ClientCompanyCode = tmp_PaymentOperation.ClientCompanyCode"
             querystring = querystring & ", PaymentOperation.ClientCode = tmp_PaymentOperation.ClientCode"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_PaymentOperation"
               querystring = querystring & " WHERE (PaymentOperation.CompanyCode = tmp_PaymentOperation.CompanyCode)"
               querystring = querystring & " AND (PaymentOperation.CashState_InternalRef = tmp_PaymentOperation.CashState_InternalRef)"
@@ -547,7 +547,7 @@ Public Class GMAccountSQLPI
           ' --- SaleOperation ---
           If bGood = True Then
             querystring = "UPDATE SaleOperation"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_SaleOperation"
               querystring = querystring & " ON (SaleOperation.CompanyCode = tmp_SaleOperation.CompanyCode)"
               querystring = querystring & " AND (SaleOperation.CashState_InternalRef = tmp_SaleOperation.CashState_InternalRef)"
@@ -592,7 +592,7 @@ Public Class GMAccountSQLPI
             querystring = querystring & ", SaleOperation.BDiscount = tmp_SaleOperation.BDiscount"
             querystring = querystring & ", SaleOperation.TaxAmount = tmp_SaleOperation.TaxAmount"
 
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_SaleOperation"
               querystring = querystring & " WHERE (SaleOperation.CompanyCode = tmp_SaleOperation.CompanyCode)"
               querystring = querystring & " AND (SaleOperation.CashState_InternalRef = tmp_SaleOperation.CashState_InternalRef)"
@@ -634,7 +634,7 @@ Public Class GMAccountSQLPI
           ' --- OrderOperation ---
           If bGood = True Then
             querystring = "UPDATE OrderOperation"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_OrderOperation"
               querystring = querystring & " ON (OrderOperation.CompanyCode = tmp_OrderOperation.CompanyCode)"
               querystring = querystring & " AND (OrderOperation.CashState_InternalRef = tmp_OrderOperation.CashState_InternalRef)"
@@ -682,7 +682,7 @@ Public Class GMAccountSQLPI
             querystring = querystring & ", OrderOperation.BInvoice = tmp_OrderOperation.BInvoice"
             querystring = querystring & ", OrderOperation.BDiscount = tmp_OrderOperation.BDiscount"
             querystring = querystring & ", OrderOperation.TaxAmount = tmp_OrderOperation.TaxAmount"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_OrderOperation"
               querystring = querystring & " WHERE (OrderOperation.CompanyCode = tmp_OrderOperation.CompanyCode)"
               querystring = querystring & " AND (OrderOperation.CashState_InternalRef = tmp_OrderOperation.CashState_InternalRef)"
@@ -720,7 +720,7 @@ Public Class GMAccountSQLPI
           ' --- SaleMoreInfo ---
           If bGood = True Then
             querystring = "UPDATE SaleMoreInfo"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_SaleMoreInfo"
               querystring = querystring & " ON (SaleMoreInfo.SaleOperation_CompanyCode = tmp_SaleMoreInfo.SaleOperation_CompanyCode)"
               querystring = querystring & " AND (SaleMoreInfo.SaleOperation_CashStateRef = tmp_SaleMoreInfo.SaleOperation_CashStateRef)"
@@ -734,7 +734,7 @@ Public Class GMAccountSQLPI
             querystring = querystring & " SET SaleMoreInfo.Info = tmp_SaleMoreInfo.Info"
             querystring = querystring & ", SaleMoreInfo.Quantity = tmp_SaleMoreInfo.Quantity"
             querystring = querystring & ", SaleMoreInfo.NumOrder = tmp_SaleMoreInfo.NumOrder"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_SaleMoreInfo"
               querystring = querystring & " WHERE (SaleMoreInfo.SaleOperation_CompanyCode = tmp_SaleMoreInfo.SaleOperation_CompanyCode)"
               querystring = querystring & " AND (SaleMoreInfo.SaleOperation_CashStateRef = tmp_SaleMoreInfo.SaleOperation_CashStateRef)"
@@ -764,7 +764,7 @@ Public Class GMAccountSQLPI
           ' --- Stock ---
           If bGood = True Then
             querystring = "UPDATE Stock"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_Stock"
               querystring = querystring & " ON (Stock.CashState_CompanyCode = tmp_Stock.Cashstate_CompanyCode)"
               querystring = querystring & " AND (Stock.CashState_InternalRef = tmp_Stock.CashState_InternalRef)"
@@ -777,7 +777,7 @@ Public Class GMAccountSQLPI
             querystring = querystring & ", Stock.Quantity = tmp_Stock.Quantity"
             querystring = querystring & ", Stock.NoPrintedQuantity = tmp_Stock.NoPrintedQuantity"
             querystring = querystring & ", Stock.NPPQRemark = tmp_Stock.NPPQRemark"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_Stock"
               querystring = querystring & " WHERE (Stock.CashState_CompanyCode = tmp_Stock.Cashstate_CompanyCode)"
               querystring = querystring & " AND (Stock.CashState_InternalRef = tmp_Stock.CashState_InternalRef)"
@@ -803,7 +803,7 @@ Public Class GMAccountSQLPI
           ' --- PaperManagement ---
           If bGood = True Then
             querystring = "UPDATE PaperManagement"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_PaperManagement"
               querystring = querystring & " ON (PaperManagement.CashState_CompanyCode = tmp_PaperManagement.Cashstate_CompanyCode)"
               querystring = querystring & " AND (PaperManagement.CashState_InternalRef = tmp_PaperManagement.CashState_InternalRef)"
@@ -814,7 +814,7 @@ Public Class GMAccountSQLPI
             querystring = querystring & " SET PaperManagement.StartNum = tmp_PaperManagement.StartNum"
             querystring = querystring & ", PaperManagement.EndNum = tmp_PaperManagement.EndNum"
             querystring = querystring & ", PaperManagement.Quantity = tmp_PaperManagement.Quantity"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_PaperManagement"
               querystring = querystring & " WHERE (PaperManagement.CashState_CompanyCode = tmp_PaperManagement.Cashstate_CompanyCode)"
               querystring = querystring & " AND (PaperManagement.CashState_InternalRef = tmp_PaperManagement.CashState_InternalRef)"
@@ -840,7 +840,7 @@ Public Class GMAccountSQLPI
           ' --- PaymentMoreInfo ---
           If bGood = True Then
             querystring = "UPDATE PaymentMoreInfo"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_PaymentMoreInfo"
               querystring = querystring & " ON (PaymentMoreInfo.PaymentOperation_CompanyCode = tmp_PaymentMoreInfo.PaymentOperation_CompanyCode)"
               querystring = querystring & " AND (PaymentMoreInfo.PaymentOperation_CashStateRef = tmp_PaymentMoreInfo.PaymentOperation_CashStateRef)"
@@ -852,7 +852,7 @@ Public Class GMAccountSQLPI
             ' For PaymentMoreInfo, only Info is taken from the export; every other column of a
             ' matched row keeps its live value.
             querystring = querystring & " SET PaymentMoreInfo.Info = tmp_PaymentMoreInfo.Info"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_PaymentMoreInfo"
               querystring = querystring & " WHERE (PaymentMoreInfo.PaymentOperation_CompanyCode = tmp_PaymentMoreInfo.PaymentOperation_CompanyCode)"
               querystring = querystring & " AND (PaymentMoreInfo.PaymentOperation_CashStateRef = tmp_PaymentMoreInfo.PaymentOperation_CashStateRef)"
@@ -880,7 +880,7 @@ Public Class GMAccountSQLPI
           ' --- OrderMoreInfo ---
           If bGood = True Then
             querystring = "UPDATE OrderMoreInfo"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_OrderMoreInfo"
               querystring = querystring & " ON (OrderMoreInfo.OrderOperation_CompanyCode = tmp_OrderMoreInfo.OrderOperation_CompanyCode)"
               querystring = querystring & " AND (OrderMoreInfo.OrderOperation_CashStateRef = tmp_OrderMoreInfo.OrderOperation_CashStateRef)"
@@ -892,7 +892,7 @@ Public Class GMAccountSQLPI
             querystring = querystring & " SET OrderMoreInfo.Info = tmp_OrderMoreInfo.Info"
             querystring = querystring & ", OrderMoreInfo.Quantity = tmp_OrderMoreInfo.Quantity"
             querystring = querystring & ", OrderMoreInfo.NumOrder = tmp_OrderMoreInfo.NumOrder"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_OrderMoreInfo"
               querystring = querystring & " WHERE (OrderMoreInfo.OrderOperation_CompanyCode = tmp_OrderMoreInfo.OrderOperation_CompanyCode)"
               querystring = querystring & " AND (OrderMoreInfo.OrderOperation_CashStateRef = tmp_OrderMoreInfo.OrderOperation_CashStateRef)"
@@ -920,7 +920,7 @@ Public Class GMAccountSQLPI
           ' --- SaleOperationInvoice ---
           If bGood = True Then
             querystring = "UPDATE SaleOperationInvoice"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_SaleOperationInvoice"
               querystring = querystring & " ON (SaleOperationInvoice.SaleOperation_CompanyCode = tmp_SaleOperationInvoice.SaleOperation_CompanyCode)"
               querystring = querystring & " AND (SaleOperationInvoice.SaleOperation_CashStateRef = tmp_SaleOperationInvoice.SaleOperation_CashStateRef)"
@@ -931,7 +931,7 @@ Public Class GMAccountSQLPI
             ' that have none yet.
             querystring = querystring & " SET SaleOperationInvoice.Invoice_CompanyCode = tmp_SaleOperationInvoice.Invoice_CompanyCode"
             querystring = querystring & ", SaleOperationInvoice.Invoice_Code = tmp_SaleOperationInvoice.Invoice_Code"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_SaleOperationInvoice"
               querystring = querystring & " WHERE (SaleOperationInvoice.SaleOperation_CompanyCode = tmp_SaleOperationInvoice.SaleOperation_CompanyCode)"
               querystring = querystring & " AND (SaleOperationInvoice.SaleOperation_CashStateRef = tmp_SaleOperationInvoice.SaleOperation_CashStateRef)"
@@ -953,7 +953,7 @@ Public Class GMAccountSQLPI
           ' --- OrderOperationInvoice ---
           If bGood = True Then
             querystring = "UPDATE OrderOperationInvoice"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_OrderOperationInvoice"
               querystring = querystring & " ON (OrderOperationInvoice.OrderOperation_CompanyCode = tmp_OrderOperationInvoice.OrderOperation_CompanyCode)"
               querystring = querystring & " AND (OrderOperationInvoice.OrderOperation_CashStateRef = tmp_OrderOperationInvoice.OrderOperation_CashStateRef)"
@@ -961,7 +961,7 @@ Public Class GMAccountSQLPI
             End If
             querystring = querystring & " SET OrderOperationInvoice.Invoice_CompanyCode = tmp_OrderOperationInvoice.Invoice_CompanyCode"
             querystring = querystring & ", OrderOperationInvoice.Invoice_Code = tmp_OrderOperationInvoice.Invoice_Code"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_OrderOperationInvoice"
               querystring = querystring & " WHERE (OrderOperationInvoice.OrderOperation_CompanyCode = tmp_OrderOperationInvoice.OrderOperation_CompanyCode)"
               querystring = querystring & " AND (OrderOperationInvoice.OrderOperation_CashStateRef = tmp_OrderOperationInvoice.OrderOperation_CashStateRef)"
@@ -983,7 +983,7 @@ Public Class GMAccountSQLPI
           ' --- PaymentOperationInvoice ---
           If bGood = True Then
             querystring = "UPDATE PaymentOperationInvoice"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_PaymentOperationInvoice"
               querystring = querystring & " ON (PaymentOperationInvoice.PaymentOperation_CompanyCode = tmp_PaymentOperationInvoice.PaymentOperation_CompanyCode)"
               querystring = querystring & " AND (PaymentOperationInvoice.PaymentOperation_CashStateRef = tmp_PaymentOperationInvoice.PaymentOperation_CashStateRef)"
@@ -991,7 +991,7 @@ Public Class GMAccountSQLPI
             End If
             querystring = querystring & " SET PaymentOperationInvoice.Invoice_CompanyCode = tmp_PaymentOperationInvoice.Invoice_CompanyCode"
             querystring = querystring & ", PaymentOperationInvoice.Invoice_Code = tmp_PaymentOperationInvoice.Invoice_Code"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_PaymentOperationInvoice"
               querystring = querystring & " WHERE (PaymentOperationInvoice.PaymentOperation_CompanyCode = tmp_PaymentOperationInvoice.PaymentOperation_CompanyCode)"
               querystring = querystring & " AND (PaymentOperationInvoice.PaymentOperation_CashStateRef = tmp_PaymentOperationInvoice.PaymentOperation_CashStateRef)"
@@ -1015,7 +1015,7 @@ Public Class GMAccountSQLPI
           ' --- SaleOperationDiscountInvoice ---
           If bGood = True Then
             querystring = "UPDATE SaleOperationDiscountInvoice"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_SaleOperationDiscountInvoice"
               querystring = querystring & " ON (SaleOperationDiscountInvoice.SaleOperation_CompanyCode = tmp_SaleOperationDiscountInvoice.SaleOperation_CompanyCode)"
               querystring = querystring & " AND (SaleOperationDiscountInvoice.SaleOperation_CashStateRef = tmp_SaleOperationDiscountInvoice.SaleOperation_CashStateRef)"
@@ -1023,7 +1023,7 @@ Public Class GMAccountSQLPI
             End If
             querystring = querystring & " SET SaleOperationDiscountInvoice.Invoice_CompanyCode = tmp_SaleOperationDiscountInvoice.Invoice_CompanyCode"
             querystring = querystring & ", SaleOperationDiscountInvoice.Invoice_Code = tmp_SaleOperationDiscountInvoice.Invoice_Code"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_SaleOperationDiscountInvoice"
               querystring = querystring & " WHERE (SaleOperationDiscountInvoice.SaleOperation_CompanyCode = tmp_SaleOperationDiscountInvoice.SaleOperation_CompanyCode)"
               querystring = querystring & " AND (SaleOperationDiscountInvoice.SaleOperation_CashStateRef = tmp_SaleOperationDiscountInvoice.SaleOperation_CashStateRef)"
@@ -1045,7 +1045,7 @@ Public Class GMAccountSQLPI
           ' --- OrderOperationDiscountInvoice ---
           If bGood = True Then
             querystring = "UPDATE OrderOperationDiscountInvoice"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_OrderOperationDiscountInvoice"
               querystring = querystring & " ON (OrderOperationDiscountInvoice.OrderOperation_CompanyCode = tmp_OrderOperationDiscountInvoice.OrderOperation_CompanyCode)"
               querystring = querystring & " AND (OrderOperationDiscountInvoice.OrderOperation_CashStateRef = tmp_OrderOperationDiscountInvoice.OrderOperation_CashStateRef)"
@@ -1053,7 +1053,7 @@ Public Class GMAccountSQLPI
             End If
             querystring = querystring & " SET OrderOperationDiscountInvoice.Invoice_CompanyCode = tmp_OrderOperationDiscountInvoice.Invoice_CompanyCode"
             querystring = querystring & ", OrderOperationDiscountInvoice.Invoice_Code = tmp_OrderOperationDiscountInvoice.Invoice_Code"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_OrderOperationDiscountInvoice"
               querystring = querystring & " WHERE (OrderOperationDiscountInvoice.OrderOperation_CompanyCode = tmp_OrderOperationDiscountInvoice.OrderOperation_CompanyCode)"
               querystring = querystring & " AND (OrderOperationDiscountInvoice.OrderOperation_CashStateRef = tmp_OrderOperationDiscountInvoice.OrderOperation_CashStateRef)"
@@ -1075,7 +1075,7 @@ Public Class GMAccountSQLPI
           ' --- CreditTemposki ---
           If bGood = True Then
             querystring = "UPDATE CreditTemposki"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_CreditTemposki"
               querystring = querystring & " ON (CreditTemposki.CompanyCode = tmp_CreditTemposki.CompanyCode)"
               querystring = querystring & " AND (CreditTemposki.CashState_InternalRef = tmp_CreditTemposki.CashState_InternalRef)"
@@ -1086,7 +1086,7 @@ Public Class GMAccountSQLPI
             querystring = querystring & ", CreditTemposki.CardNumber = tmp_CreditTemposki.CardNumber"
             querystring = querystring & ", CreditTemposki.BarCode = tmp_CreditTemposki.BarCode"
             querystring = querystring & ", CreditTemposki.Credit = tmp_CreditTemposki.Credit"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_CreditTemposki"
               querystring = querystring & " WHERE (CreditTemposki.CompanyCode = tmp_CreditTemposki.CompanyCode)"
               querystring = querystring & " AND (CreditTemposki.CashState_InternalRef = tmp_CreditTemposki.CashState_InternalRef)"
@@ -1124,7 +1124,7 @@ Public Class GMAccountSQLPI
           ' --- SErrors ---
           If bGood = True Then
             querystring = "UPDATE SErrors"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_SErrors"
               querystring = querystring & " ON (SErrors.CompanyCode = tmp_SErrors.CompanyCode)"
               querystring = querystring & " AND (SErrors.SCashState_InternalRef = tmp_SErrors.SCashState_InternalRef)"
@@ -1142,7 +1142,7 @@ Public Class GMAccountSQLPI
             querystring = querystring & ", SErrors.PrinterLabel = tmp_SErrors.PrinterLabel"
             querystring = querystring & ", SErrors.ErrorCode = tmp_SErrors.ErrorCode"
             querystring = querystring & ", SErrors.Label = tmp_SErrors.Label"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_SErrors"
               querystring = querystring & " WHERE (SErrors.CompanyCode = tmp_SErrors.CompanyCode)"
               querystring = querystring & " AND (SErrors.SCashState_InternalRef = tmp_SErrors.SCashState_InternalRef)"
@@ -1166,7 +1166,7 @@ Public Class GMAccountSQLPI
           ' --- RecycledKeycard ---
           If bGood = True Then
             querystring = "UPDATE RecycledKeycard"
-            If GA.BaseType = EDBDriverType.EDTAccess Then
+            If GA.BaseType = EDBDriverType.EDBDTAccess Then
               querystring = querystring & " INNER JOIN tmp_RecycledKeycard"
               querystring = querystring & " ON (RecycledKeycard.CompanyCode = tmp_RecycledKeycard.CompanyCode)"
               querystring = querystring & " AND (RecycledKeycard.SCashState_InternalRef = tmp_RecycledKeycard.SCashState_InternalRef)"
@@ -1175,7 +1175,7 @@ Public Class GMAccountSQLPI
             ' Only SerialNumber and RecycledDate are refreshed for a matched keycard row.
             querystring = querystring & " SET RecycledKeycard.SerialNumber = tmp_RecycledKeycard.SerialNumber"
             querystring = querystring & ", RecycledKeycard.RecycledDate = tmp_RecycledKeycard.RecycledDate"
-            If GA.BaseType = EDBDriverType.EDTSql Then
+            If GA.BaseType = EDBDriverType.EDBDTSQLServer Then
               querystring = querystring & " FROM tmp_RecycledKeycard"
               querystring = querystring & " WHERE (RecycledKeycard.CompanyCode = tmp_RecycledKeycard.CompanyCode)"
               querystring = querystring & " AND (RecycledKeycard.SCashState_InternalRef = tmp_RecycledKeycard.SCashState_InternalRef)"

@@ -25,7 +25,7 @@ Public Class GManifest
     ''' </summary>
     Public Shared Function Load(ByVal path As String) As GManifest
         If (System.IO.File.Exists(path) = False) Then
-            MyGBasic.Error.InitWithString("Le fichier manifeste est manquant", GBasic.GDeclaration.EErrorLevel.onuErrorLevelFunctional, System.Reflection.MethodBase.GetCurrentMethod().Name, System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, path)
+            MyGBasic.Error.InitWithString("Le fichier manifeste est manquant", GBasic.GDeclaration.EErrorLevel.ErrorLevelFunctional, System.Reflection.MethodBase.GetCurrentMethod().Name, System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, path)
             Return Nothing
         End If
         Dim fs As IO.FileStream = Nothing
@@ -37,7 +37,7 @@ Public Class GManifest
             ' fetch external entities or documents.
             res = CType(xmlSerializer.Deserialize(Xml.XmlReader.Create(fs, New Xml.XmlReaderSettings With {.DtdProcessing = Xml.DtdProcessing.Prohibit, .XmlResolver = Nothing})), GManifest)
         Catch ex As Exception
-            MyGBasic.Error.InitWithString("Le fichier manifeste est invalide", GBasic.GDeclaration.EErrorLevel.onuErrorLevelFunctional, System.Reflection.MethodBase.GetCurrentMethod().Name, System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, path)
+            MyGBasic.Error.InitWithString("Le fichier manifeste est invalide", GBasic.GDeclaration.EErrorLevel.ErrorLevelFunctional, System.Reflection.MethodBase.GetCurrentMethod().Name, System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, path)
             Return Nothing
         Finally
             ' The stream is closed on both the success and failure paths, so the file is not left
@@ -61,7 +61,7 @@ Public Class GManifest
             Return True
         Catch ex As Exception
             If fileStream IsNot Nothing Then fileStream.Close()
-            MyGBasic.Error.InitWithString("Error saving manifest: " & ex.Message, GBasic.GDeclaration.EErrorLevel.onuErrorLevelFunctional, System.Reflection.MethodBase.GetCurrentMethod().Name, Me.GetType().Name, path, ex.ToString)
+            MyGBasic.Error.InitWithString("Error saving manifest: " & ex.Message, GBasic.GDeclaration.EErrorLevel.ErrorLevelFunctional, System.Reflection.MethodBase.GetCurrentMethod().Name, Me.GetType().Name, path, ex.ToString)
             Return False
         End Try
     End Function

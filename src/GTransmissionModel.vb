@@ -1094,7 +1094,7 @@ On Error GoTo 0
 
     Private Sub DisconnectDataBases()
         GDataGDGlobal_definst.GD.DisconnectDB()
-        If GGCLientGGCGlobal_definst.GGC.BaseType = GBasic.GDeclaration.EDBDriverType.DBDriverAccess Then
+        If GGCLientGGCGlobal_definst.GGC.BaseType = GBasic.GDeclaration.EDBDriverType.EDBDTAccess Then
             GGCLientGGCGlobal_definst.GGC.DisconnectDB()
         End If
         ' Forces finalizers to run so handles held by released database objects are closed before
@@ -1106,7 +1106,7 @@ On Error GoTo 0
     Private Function ConnectDataBases() As Boolean
         ' The client database is reconnected only for the Access driver, matching
         ' DisconnectDataBases. The result is that of MyGData.ConnectDB.
-        If GGCLientGGCGlobal_definst.GGC.BaseType = GBasic.GDeclaration.EDBDriverType.DBDriverAccess Then
+        If GGCLientGGCGlobal_definst.GGC.BaseType = GBasic.GDeclaration.EDBDriverType.EDBDTAccess Then
             GGCLientGGCGlobal_definst.GGC.ConnectDB()
         End If
         Return MyGData.ConnectDB()

@@ -13,7 +13,6 @@ Namespace DAO
         dbBinary = 9
         dbText = 10
         dbLongBinary = 11
-        dbOLE = 11
         dbMemo = 12
         dbGUID = 15
         dbBigInt = 16

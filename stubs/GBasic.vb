@@ -12,22 +12,16 @@ Namespace GBasic
         Public Enum EErrorLevel
             ENoError = 0
             ErrorCommentary = 1
-            onuErrorLevelFunctional = 2
+            ErrorLevelFunctional = 2
             ErrorLevelWarning = 3
             EImportant = 4
             ErrorLevelError = 5
             EError = 6
         End Enum
 
-        ' The files spell the driver several ways: the Access names share one value, the SQL
-        ' Server names another.
         Public Enum EDBDriverType
             DriverNULL = 0
-            EDBTAccess = 1
-            EDTAccess = 1
             EDBDTAccess = 1
-            DBDriverAccess = 1
-            EDTSql = 2
             EDBDTSQLServer = 2
             DriverADO = 3
         End Enum
@@ -243,7 +237,7 @@ Namespace GBasic
     Public Class GSQLConverter
         ''' <summary>The expression converted to an integer, in the driver's dialect.</summary>
         Public Function GCInt(ByVal baseType As GDeclaration.EDBDriverType, ByVal expr As String) As String
-            If baseType = GDeclaration.EDBDriverType.EDTAccess Then Return "CInt(" & expr & ")"
+            If baseType = GDeclaration.EDBDriverType.EDBDTAccess Then Return "CInt(" & expr & ")"
             Return "CAST(" & expr & " AS int)"
         End Function
     End Class
@@ -630,20 +624,20 @@ Namespace GBasic
 
         Public Sub InitAccess(ByVal dsnName As String, ByVal mdbPath As String)
             Name = dsnName
-            Driver = GDeclaration.EDBDriverType.EDTAccess
+            Driver = GDeclaration.EDBDriverType.EDBDTAccess
             Database = mdbPath
         End Sub
 
         Public Sub InitSQLServer(ByVal dsnName As String, ByVal dbPath As String)
             Name = dsnName
-            Driver = GDeclaration.EDBDriverType.EDTSql
+            Driver = GDeclaration.EDBDriverType.EDBDTSQLServer
             Database = dbPath
         End Sub
 
         Public Function AddNew(Optional ByVal bCommit As Boolean = True) As Boolean
             Dim reg As New GConfig
             reg.Init(RegistryPath())
-            Return reg.WriteString(Name, "Driver", If(Driver = GDeclaration.EDBDriverType.EDTSql, "SQLServer", "Access")) AndAlso reg.WriteString(Name, "Database", Database)
+            Return reg.WriteString(Name, "Driver", If(Driver = GDeclaration.EDBDriverType.EDBDTSQLServer, "SQLServer", "Access")) AndAlso reg.WriteString(Name, "Database", Database)
         End Function
 
         Public Function Delete(Optional ByVal bCommit As Boolean = True) As Boolean
@@ -658,7 +652,7 @@ Namespace GBasic
             reg.ReadString(dsnName, "Driver", "", drv)
             If drv = "" Then Return False
             Name = dsnName
-            Driver = If(drv.Equals("SQLServer", StringComparison.OrdinalIgnoreCase), GDeclaration.EDBDriverType.EDTSql, GDeclaration.EDBDriverType.EDTAccess)
+            Driver = If(drv.Equals("SQLServer", StringComparison.OrdinalIgnoreCase), GDeclaration.EDBDriverType.EDBDTSQLServer, GDeclaration.EDBDriverType.EDBDTAccess)
             reg.ReadString(dsnName, "Database", "", Database)
             driverType = Driver
             Return True
@@ -1068,7 +1062,7 @@ Namespace GBasic
             Dispose()
             If Not File.Exists(GMDB.LocalPath(mdbPath)) OrElse New FileInfo(GMDB.LocalPath(mdbPath)).Length = 0 Then Return False
             mDB = New GMDB
-            If Not mDB.OpenFile(mdbPath, GDeclaration.EDBDriverType.EDTAccess) OrElse Not mDB.ExecuteQueryWithResultNoNbr("SELECT COUNT(*) FROM sqlite_master", rs) Then Dispose() : Return False
+            If Not mDB.OpenFile(mdbPath, GDeclaration.EDBDriverType.EDBDTAccess) OrElse Not mDB.ExecuteQueryWithResultNoNbr("SELECT COUNT(*) FROM sqlite_master", rs) Then Dispose() : Return False
             Base = New DAO.Database(mDB)
             Return True
         End Function

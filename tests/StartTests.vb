@@ -9,7 +9,7 @@ Public Class StartTests
         Dim GT = TestInstall.GT
         Assert.True(File.Exists(inst.P("Local", "LOCALDB", TestInstall.Season, "GTransmission.mdb")))
         Assert.True(File.Exists(inst.P("Local", "LocalIni", TestInstall.Season, "GTransmission.ini")))
-        Assert.Equal(GBasic.GDeclaration.EDBDriverType.EDTAccess, GT.BaseType)
+        Assert.Equal(GBasic.GDeclaration.EDBDriverType.EDBDTAccess, GT.BaseType)
         Assert.Equal("GTransmission" & TestInstall.Season, GT.DSN)
 
         Dim ts As New GTransmission.GTransmissionState
