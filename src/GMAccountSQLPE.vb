@@ -41,10 +41,10 @@ Public Class GMAccountSQLPE
         ls_sql = ls_sql & " AND AccountingDate <= " & pd_endDate.DateVBtoSQL(GAccountGAGlobal_definst.GA.BaseType)
         ' Keeps Status values 64 to 126 and 192 to 254. These are the same ranges MarkAndSave uses
         ' to pick the sessions it flags as sent.
-        ls_sql = ls_sql & " AND ((Status >= " & 64
-        ls_sql = ls_sql & " AND Status < " & 127
-        ls_sql = ls_sql & ") OR (Status >= " & 192
-        ls_sql = ls_sql & " AND Status < " & 255 & "))"
+        ls_sql = ls_sql & " AND ((Status >= 64"
+        ls_sql = ls_sql & " AND Status < 127"
+        ls_sql = ls_sql & ") OR (Status >= 192"
+        ls_sql = ls_sql & " AND Status < 255))"
         lb_ret = GAccountGAGlobal_definst.GA.ExecuteQueryWithResult(ls_sql, lrs_rdoResultResult, ll_nbOfCashState)
         If Not lb_ret Then GoTo ExitFunction
 
@@ -84,10 +84,10 @@ Public Class GMAccountSQLPE
         ' 6 instead. For Status 200, 200 \ 64 = 3 and 3 mod 2 = 1, so the row is kept. For Status
         ' 130, 130 \ 64 = 2 and 2 mod 2 = 0, so it is skipped.
         If GAccountGAGlobal_definst.GA.BaseType = GBasic.GDeclaration.EDBDriverType.EDBDTAccess Then
-            ls_sql = ls_sql & " AND (Status \ " & 64 & ") mod 2 = 1" '1/64 => 64 = 2^6 => exportée
+            ls_sql = ls_sql & " AND (Status \ 64) mod 2 = 1" '1/64 => 64 = 2^6 => exportée
         Else
             ' Other drivers test bit 6 directly with a bitwise AND.
-            ls_sql = ls_sql & " AND Status & " & 64 & "= " & 64
+            ls_sql = ls_sql & " AND Status & 64= 64"
         End If
 
         ' Exported sessions are chosen by company, date range and bit 6.
@@ -103,9 +103,9 @@ Public Class GMAccountSQLPE
         ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND AccountingDate >= " & pd_startDate.DateVBtoSQL(GAccountGAGlobal_definst.GA.BaseType)
         ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND AccountingDate <= " & pd_endDate.DateVBtoSQL(GAccountGAGlobal_definst.GA.BaseType)
         If GAccountGAGlobal_definst.GA.BaseType = GBasic.GDeclaration.EDBDriverType.EDBDTAccess Then
-            ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND (Status \ " & 64 & ") mod 2 = 1" '1/64 => 64 = 2^6 => exportée
+            ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND (Status \ 64) mod 2 = 1" '1/64 => 64 = 2^6 => exportée
         Else
-            ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND Status & " & 64 & "= " & 64
+            ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & " AND Status & 64= 64"
         End If
         ' Closes the subquery, so it can be placed directly after IN.
         ls_cashStateInternalRefSQLIN = ls_cashStateInternalRefSQLIN & ")"
@@ -319,10 +319,10 @@ ExitFunction:
         ls_sql = ls_sql & " AND AccountingDate <= " & pd_endDate.DateVBtoSQL(GAccountGAGlobal_definst.GA.BaseType)
         'Optimisation requete 29/03/2010, Request ID 7369
         'la condition "Cashstate.Status > 31" n'est plus supportée par MDAC 2.7 et entraine une erreur ODBC
-        ls_sql = ls_sql & " AND ((Status >= " & 64
-        ls_sql = ls_sql & " AND Status < " & 127
-        ls_sql = ls_sql & ") OR (Status >= " & 192
-        ls_sql = ls_sql & " AND Status < " & 255 & ")))"
+        ls_sql = ls_sql & " AND ((Status >= 64"
+        ls_sql = ls_sql & " AND Status < 127"
+        ls_sql = ls_sql & ") OR (Status >= 192"
+        ls_sql = ls_sql & " AND Status < 255)))"
 
         lb_ret = GAccountGAGlobal_definst.GA.ExecuteQuery(ls_sql)
 

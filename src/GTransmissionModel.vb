@@ -325,7 +325,7 @@ DataError:
         ' The archive comment holds the active season code; UnzipFiles rejects an archive whose
         ' comment differs.
         ret = Zip.ZIPFiles(MyGBasic.ActiveSeasonCode, strFileList, strZipFile, , bFloppyDisk)
-        If ret <> 0 Then
+        If ret <> ZE_OK Then
             GGlobal.GTI.Error.Init(GGlobal.MMessage, MyDomain, ELabel.EErrorZipFiles, , "GTransmissionModel", "ZipFiles", strZipFile & " - ret=" & ret)
         Else
             ' Archive bits and backup or delete are handled only once the whole archive has been
@@ -650,7 +650,7 @@ EndError:
         MyGBasic.DeleteAllDirectory(MyGBasic.Temp)
 
         ret = Zip.UnZIPFiles(ZipFile, MyGBasic.Temp, "*.*", , True, , bBatch)
-        If ret <> 0 Then
+        If ret <> UE_OK Then
             GGlobal.GTI.Error.Init(GGlobal.MMessage, MyDomain, ELabel.EErrorUnzipFiles, , "GTransmissionModel", "ZipFiles", ZipFile & " - ret=" & ret)
         Else
             If FinishSecureReceive() Then
