@@ -518,7 +518,6 @@ Public Class GGTransmission
         Dim pstr_QueryLine As String
 
         Dim objDataCrypt As GBasic.GCryptor
-        Dim crypted As String
 
         pb_FileOK = True
         pstr_QueryLine = String.Empty
@@ -539,8 +538,7 @@ Public Class GGTransmission
             pstr_Query = pjpa_Reader.ReadLine()
 
             'The crypted base is used as model
-            crypted = pstr_Query
-            pstr_Query = objDataCrypt.Decrypt(crypted)
+            pstr_Query = objDataCrypt.Decrypt(pstr_Query)
 
             'Look for the begging of the create table request 
             If pstr_Query.ToUpper.Contains("CREATE") And pstr_Query.ToUpper.Contains("TABLE") And pstr_Query.ToUpper.EndsWith(" " & tableName.ToUpper) Then

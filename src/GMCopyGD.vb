@@ -7,11 +7,9 @@
                                             , ByRef DestinationFile As String _
                                             , ByRef multivolume As Boolean) As Boolean
         Dim pCollSourceFiles As GBasic.GCollectionString
-        Dim o_GConfGMCopyGD As GBasic.GConfig
         Dim b_OK As Boolean
 
         pCollSourceFiles = New GBasic.GCollectionString
-        o_GConfGMCopyGD = New GBasic.GConfig
         b_OK = True
 
         'On compacte d'abord la base du partiel Import et Export

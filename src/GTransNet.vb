@@ -433,11 +433,11 @@ Public Class GTransNet
 
             ' A file over Integer.MaxValue bytes overflows here. The overflow lands in the handler
             ' and gives False.
-            Dim MaxLen As Integer = CType(FileLen(file1), Integer)
+            Dim MaxLen As Integer = FileLen(file1)
             Dim ToReadLen As Integer
-            Dim file1Num As Short = CType(FreeFile(), Short)
+            Dim file1Num As Integer = FreeFile()
             FileOpen(file1Num, file1, OpenMode.Binary, OpenAccess.Read)
-            Dim file2Num As Short = CType(FreeFile(), Short)
+            Dim file2Num As Integer = FreeFile()
             FileOpen(file2Num, file2, OpenMode.Binary, OpenAccess.Read)
             Dim sb1 As String
             Dim sb2 As String
@@ -522,7 +522,6 @@ l0:
     End Function
 
     Private Function SendFileByMail(ByVal LocalFile As String, ByVal RemoteFile As String) As Boolean
-        Dim fileinfo As New System.IO.FileInfo(LocalFile)
         Dim _mm As MailMessage = Nothing
         Dim sc As SmtpClient = Nothing
 
