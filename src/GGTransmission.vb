@@ -131,12 +131,12 @@ Public Class GGTransmission
                                 FileCopy(GBasicGBGlobal_definst.GB.GLocalPath & "\" & "LOCALDB" & "\" & strDBFileName, strDBFolder & "\" & strDBFileName)
                             End If
 
-                            Dim GData As New GDsn
+                            Dim SeasonDsn As New GDsn
 
                             ' The DSN must be registered before the second MDB.Init, which opens
                             ' it by name.
-                            GData.InitAccess(DSN, strDBFolder & "\" & strDBFileName)
-                            GData.AddNew(False)
+                            SeasonDsn.InitAccess(DSN, strDBFolder & "\" & strDBFileName)
+                            SeasonDsn.AddNew(False)
 
                             Init = MDB.Init(DSN)
                         End If
@@ -349,8 +349,8 @@ Public Class GGTransmission
         ' Objet    : Permet d'inserer des données dans la base de transfert selon la source
         '**********************************************************************************************************************************
 
-        Dim DestMDBResultSet As DAO.Recordset
-        Dim Recordset As DAO.Field
+        Dim SrcMDBResultSet As DAO.Recordset
+        Dim SrcField As DAO.Field
         Dim NbrEnreg As Integer
         Dim SrcMDB As GMDBDAO
         Dim RPath As String
@@ -396,12 +396,12 @@ Public Class GGTransmission
         SrcMDB = New GMDBDAO
         pdb_FileOK = pdb_FileCopied
         If pdb_FileOK Then pdb_FileOK = SrcMDB.Init(RPath)
-        DestMDBResultSet = Nothing
-        If pdb_FileOK Then pdb_FileOK = SrcMDB.ExecuteQueryWithResult("SELECT * FROM " & TableName, DestMDBResultSet, NbrEnreg)
+        SrcMDBResultSet = Nothing
+        If pdb_FileOK Then pdb_FileOK = SrcMDB.ExecuteQueryWithResult("SELECT * FROM " & TableName, SrcMDBResultSet, NbrEnreg)
         ' Only the number of columns is compared with the model table, not their names or order.
         ' Values are later read from Result by column name, so Result must hold every model column
         ' under the same name.
-        If pdb_FileOK Then pdb_FileOK = Result.FieldCount = DestMDBResultSet.Fields.Count
+        If pdb_FileOK Then pdb_FileOK = Result.FieldCount = SrcMDBResultSet.Fields.Count
 
         'Si le nombre de champs correspond aux champs de la table modele alors
         'on verifie que la table de transfert existe, sinon
@@ -434,33 +434,33 @@ Public Class GGTransmission
                 pstr_Values = " VALUES("
                 ' The column list comes from the model table fields, not from Result, so extra
                 ' columns in Result are ignored.
-                For Each Recordset In DestMDBResultSet.Fields
+                For Each SrcField In SrcMDBResultSet.Fields
                     If pe_Begin Then
                         pe_Begin = False
                     Else
                         pstr_Query = pstr_Query & ","
                         pstr_Values = pstr_Values & ","
                     End If
-                    pstr_Query = pstr_Query & Recordset.Name
-                    If Not IsDBNull(Result.rdoColumns(Recordset.Name).Value) Then
-                        Select Case Recordset.Type
+                    pstr_Query = pstr_Query & SrcField.Name
+                    If Not IsDBNull(Result.rdoColumns(SrcField.Name).Value) Then
+                        Select Case SrcField.Type
                             Case DAO.DataTypeEnum.dbText, DAO.DataTypeEnum.dbChar, DAO.DataTypeEnum.dbGUID
-                                pgc_GString.SQLToVB(Result.rdoColumns(Recordset.Name).Value)
+                                pgc_GString.SQLToVB(Result.rdoColumns(SrcField.Name).Value)
                                 pstr_Values = pstr_Values & pgc_GString.VBtoSQL()
                             Case DAO.DataTypeEnum.dbInteger, DAO.DataTypeEnum.dbLong, DAO.DataTypeEnum.dbDecimal _
                              , DAO.DataTypeEnum.dbSingle, DAO.DataTypeEnum.dbBigInt, DAO.DataTypeEnum.dbByte _
                              , DAO.DataTypeEnum.dbNumeric
                                 ' Integer and decimal values are inserted in the invariant culture
                                 ' (a point as decimal separator) and with no quoting.
-                                pstr_Values = pstr_Values & Convert.ToString(Result.rdoColumns(Recordset.Name).Value, Globalization.CultureInfo.InvariantCulture)
+                                pstr_Values = pstr_Values & Convert.ToString(Result.rdoColumns(SrcField.Name).Value, Globalization.CultureInfo.InvariantCulture)
                             Case DAO.DataTypeEnum.dbDouble
-                                pgc_GFloat.SQLToVB(Result.rdoColumns(Recordset.Name).Value)
+                                pgc_GFloat.SQLToVB(Result.rdoColumns(SrcField.Name).Value)
                                 pstr_Values = pstr_Values & pgc_GFloat.VBtoSQL
                             Case DAO.DataTypeEnum.dbBoolean
-                                pgc_GBoolean.SQLToVB(Result.rdoColumns(Recordset.Name).Value)
+                                pgc_GBoolean.SQLToVB(Result.rdoColumns(SrcField.Name).Value)
                                 pstr_Values = pstr_Values & pgc_GBoolean.VBtoSQL(DestMDB.BaseType)
                             Case DAO.DataTypeEnum.dbTimeStamp, DAO.DataTypeEnum.dbDate, DAO.DataTypeEnum.dbTime
-                                pgc_GDate.SQLToVB(Result.rdoColumns(Recordset.Name).Value)
+                                pgc_GDate.SQLToVB(Result.rdoColumns(SrcField.Name).Value)
                                 If pgc_GDate.TimeIsNull Then
                                     pstr_Values = pstr_Values & pgc_GDate.DateVBtoSQL(DestMDB.BaseType)
                                 Else
@@ -481,8 +481,8 @@ Public Class GGTransmission
                 ' The copy stops at the first failed insert. Rows inserted before it stay in
                 ' DestMDB.
                 If Not DestMDB.ExecuteQuery(pstr_Query) Then
-                    If DestMDBResultSet IsNot Nothing Then
-                        DestMDBResultSet.Close()
+                    If SrcMDBResultSet IsNot Nothing Then
+                        SrcMDBResultSet.Close()
                     End If
                     If SrcMDB IsNot Nothing Then
                         SrcMDB.Dispose()
@@ -495,8 +495,8 @@ Public Class GGTransmission
             Loop
         End If
 
-        If DestMDBResultSet IsNot Nothing Then
-            DestMDBResultSet.Close()
+        If SrcMDBResultSet IsNot Nothing Then
+            SrcMDBResultSet.Close()
         End If
         If SrcMDB IsNot Nothing Then
             SrcMDB.Dispose()
@@ -603,7 +603,7 @@ Public Class GGTransmission
     Public Function CopyDataFromPartialTrans(ByVal Recordset As DAO.Recordset, ByVal Destination As String, ByVal destTableName As String) As Boolean
 
         Dim pdb_FileOK As Boolean
-        Dim DestRecordset As DAO.Field
+        Dim SrcField As DAO.Field
         Dim pstr_Query As String
         Dim pstr_Values As String
         Dim pe_TypeData As GBasic.GDeclaration.EDBDriverType
@@ -642,37 +642,37 @@ Public Class GGTransmission
                 ' This fragment carries the closing parenthesis of the column list, so the final
                 ' concatenation adds only the closing one for the values.
                 pstr_Values = ") VALUES("
-                For Each DestRecordset In Recordset.Fields
+                For Each SrcField In Recordset.Fields
                     If pe_Begin Then
                         pe_Begin = False
                     Else
                         pstr_Query = pstr_Query & ","
                         pstr_Values = pstr_Values & ","
                     End If
-                    pstr_Query = pstr_Query & DestRecordset.Name
-                    If Not IsDBNull(DestRecordset.Value) Then
-                        Select Case DestRecordset.Type
+                    pstr_Query = pstr_Query & SrcField.Name
+                    If Not IsDBNull(SrcField.Value) Then
+                        Select Case SrcField.Type
                             Case DAO.DataTypeEnum.dbText, DAO.DataTypeEnum.dbChar, DAO.DataTypeEnum.dbGUID
                                 pgc_GString = New GBString
-                                pgc_GString.SQLToVB(DestRecordset.Value)
+                                pgc_GString.SQLToVB(SrcField.Value)
                                 pstr_Values = pstr_Values & pgc_GString.VBtoSQL()
                             Case DAO.DataTypeEnum.dbInteger, DAO.DataTypeEnum.dbLong, DAO.DataTypeEnum.dbDecimal _
                              , DAO.DataTypeEnum.dbSingle, DAO.DataTypeEnum.dbBigInt, DAO.DataTypeEnum.dbByte _
                              , DAO.DataTypeEnum.dbNumeric
-                                pstr_Values = pstr_Values & Convert.ToString(DestRecordset.Value, Globalization.CultureInfo.InvariantCulture)
+                                pstr_Values = pstr_Values & Convert.ToString(SrcField.Value, Globalization.CultureInfo.InvariantCulture)
                             Case DAO.DataTypeEnum.dbDouble
                                 pgc_GFloat = New GBDouble
-                                pgc_GFloat.SQLToVB(DestRecordset.Value)
+                                pgc_GFloat.SQLToVB(SrcField.Value)
                                 pstr_Values = pstr_Values & pgc_GFloat.VBtoSQL
                             Case DAO.DataTypeEnum.dbBoolean
                                 pgc_GBoolean = New GBBoolean
                                 ' Booleans are read as ADO driver values and written in the target
                                 ' base's format.
-                                pgc_GBoolean.SQLToVB(DestRecordset.Value, GBasic.GDeclaration.EDBDriverType.DriverADO)
+                                pgc_GBoolean.SQLToVB(SrcField.Value, GBasic.GDeclaration.EDBDriverType.DriverADO)
                                 pstr_Values = pstr_Values & pgc_GBoolean.VBtoSQL(pe_TypeData)
                             Case DAO.DataTypeEnum.dbTimeStamp, DAO.DataTypeEnum.dbDate, DAO.DataTypeEnum.dbTime
                                 pgc_GDate = New GBDate
-                                pgc_GDate.SQLToVB(DestRecordset.Value)
+                                pgc_GDate.SQLToVB(SrcField.Value)
                                 If pgc_GDate.TimeIsNull Then
                                     pstr_Values = pstr_Values & pgc_GDate.DateVBtoSQL(pe_TypeData)
                                 Else

@@ -248,7 +248,7 @@ Public Class GMTransmission
 
     End Function
 
-    Public Function DeletePartialTransDtate(ByVal PartTransDate As GPartialTransDate, ByVal GCommit As Boolean) As Boolean
+    Public Function DeletePartialTransDate(ByVal PartTransDate As GPartialTransDate, ByVal GCommit As Boolean) As Boolean
         Dim SQLQuery As String = String.Empty
         Dim b As Boolean
 
@@ -270,11 +270,11 @@ Public Class GMTransmission
         If GCommit Then MDB.EndTransaction(b)
         If Not b Then
             GTI.Error.Class = "GMTransmission"
-            GTI.Error.Method = "DeletePartialTransDtate"
+            GTI.Error.Method = "DeletePartialTransDate"
             GTI.Error.Info = PartTransDate.TransmissionDate.Value
         End If
 
-        DeletePartialTransDtate = b
+        DeletePartialTransDate = b
 
     End Function
 

@@ -38,7 +38,7 @@ Option Explicit On
 		AddNew = MTransmission.AddNewPartialTransDate(Me, GCommit)
 	End Function
 	Public Function Delete(ByRef GCommit As Boolean) As Boolean
-		Delete = MTransmission.DeletePartialTransDtate(Me, GCommit)
+		Delete = MTransmission.DeletePartialTransDate(Me, GCommit)
 	End Function
 	Public Function Update(ByRef GCommit As Boolean) As Boolean
 		Update = MTransmission.UpdatePartialTransDate(Me, GCommit)

@@ -568,7 +568,7 @@ EndError:
     End Function
 
     Private Function ReceiveNetworkDirect() As Boolean
-        Dim strLocalFile As String, strTempFile As String, TMFile As GTransmissionModelFile
+        Dim strLocalFile As String, strRemoteFile As String, TMFile As GTransmissionModelFile
 
         Dim lastLocalDir As String = String.Empty
 
@@ -581,7 +581,7 @@ EndError:
         For Each TMFile In collFiles
             With TMFile
                 strLocalFile = .LocalDir & "\" & .FileName
-                strTempFile = .RemoteRelDir & "\" & .FileName
+                strRemoteFile = .RemoteRelDir & "\" & .FileName
 
                 If .LocalDir <> lastLocalDir Then
                     lastLocalDir = .LocalDir
@@ -591,7 +591,7 @@ EndError:
                     End If
                 End If
 
-                If Not GGlobal.GTI.TransNet.ReceiveFile(.RemotePathType, strLocalFile, strTempFile, GTransNet.ECheckCopy.ECheckCopyNone) Then
+                If Not GGlobal.GTI.TransNet.ReceiveFile(.RemotePathType, strLocalFile, strRemoteFile, GTransNet.ECheckCopy.ECheckCopyNone) Then
                     ReceiveNetworkDirect = False
                     Exit Function
                 End If
@@ -963,7 +963,7 @@ On Error GoTo 0
 
     Private Function ReplaceMacroInAngleBrackets(ByVal strIn As String) As String
         Dim Start As Integer
-        Dim IniLen As Integer
+        Dim EndPos As Integer
         Dim strText As String
         Dim strNewText As String = String.Empty
 
@@ -978,14 +978,14 @@ On Error GoTo 0
             End If
             ' A missing ">", an empty "<>" or an unknown macro makes the whole result "". For
             ' example, "<COMPANY>\<SEASON>_x" with company "C1" and season "S" gives "C1\S_x".
-            IniLen = InStr(Start + 1, strIn, ">")
+            EndPos = InStr(Start + 1, strIn, ">")
             Dim iData As Integer
-            iData = IniLen - Start - 1
+            iData = EndPos - Start - 1
             If iData <= 0 Then
                 Return ""
             Else
                 strText = Mid(strIn, Start + 1, iData)
-                strIn = Mid(strIn, IniLen + 1)
+                strIn = Mid(strIn, EndPos + 1)
                 Select Case UCase(strText)
                     Case "COMPANY"
                         strText = _companyCode
