@@ -375,7 +375,7 @@ EndError:
                 End If
 
                 If UCase(Microsoft.VisualBasic.Right(strRemoteFile, 4)) = ".MDB" AndAlso Not CheckOverwriteMDB(.RemotePathType, strRemoteFile) Then
-                    'En rseau, si ecrassement mdb -> le supprimer au pralable => ldb erron 
+                    'En réseau, si écrasement mdb -> le supprimer au préalable => ldb erroné
                     GGlobal.GTI.Error.Init(GGlobal.MMessage, MyDomain, ELabel.EErrorFileInUse, , "GTransmissionModel", "SendNetwork", strRemoteFile)
                     Return False
                 End If
@@ -498,7 +498,7 @@ EndError:
             End If
             ' date ok
             If rXml.LastUpdateDate = MyGData.LastUpdateDate.Value Then
-                ' Rien  faire
+                ' Rien à faire
                 GGlobal.TraceMsg(GBasicCS.TraceLevel.Info, "CheckReceive GD - Data is up to date => nothing to do")
                 GBasic.GBasicFile.DeleteFile(remoteManifest)
                 Return CheckReceiveStatus.NothingToDo
@@ -510,7 +510,7 @@ EndError:
             ' A missing local manifest, or one with another date, means the server holds newer
             ' data than was last fetched.
             If lXml Is Nothing OrElse lXml.LastUpdateDate <> rXml.LastUpdateDate Then
-                ' Le serveur a t remis  jour
+                ' Le serveur a été remis à jour
                 GGlobal.TraceMsg(GBasicCS.TraceLevel.Verbose, "CheckReceive GD - Downloading remote data")
                 DeleteWorkTransFiles()
                 ' DeleteWorkTransFiles runs just before this because File.Move fails when the
@@ -525,13 +525,13 @@ EndError:
                     Return CheckReceiveStatus.Fail
                 End If
             Else
-                ' Peut-tre reception non termin : vrifier fichiers prsents
+                ' Peut-être réception non terminée : vérifier fichiers présents
                 GGlobal.TraceMsg(GBasicCS.TraceLevel.Verbose, "CheckReceive GD - Checking local data")
                 GBasic.GBasicFile.DeleteFile(remoteManifest)
                 If IsLocalDataAvailable() Then
-                    Return CheckReceiveStatus.Pending ' ddata avail, try import
+                    Return CheckReceiveStatus.Pending ' data avail, try import
                 Else
-                    Return CheckReceiveStatus.NothingToDo ' ddata not avail, wait for data
+                    Return CheckReceiveStatus.NothingToDo ' data not avail, wait for data
                 End If
             End If
         End If
@@ -552,7 +552,7 @@ EndError:
     End Function
 
     ''' <summary>
-    ''' Indique si toutes les donnes ncessaires sont disponibles dans le rpertoire de travail
+    ''' Indique si toutes les données nécessaires sont disponibles dans le répertoire de travail
     ''' </summary>
     Public Function IsLocalDataAvailable() As Boolean
         ' A zero-length archive counts as absent.
@@ -678,7 +678,7 @@ EndError:
     Private Function CopyDirTrans(ByVal strCode As String, ByVal strPath As String) As Boolean
         Dim strDir As String
 
-        'On copie les rpertoires s'il existent
+        'On copie les répertoires s'ils existent
         strDir = MyGBasic.Temp & "\" & strCode
 
         ' A missing Temp folder just means the archive held nothing for this root.

@@ -4,7 +4,7 @@ Imports GBasic
 Imports GTransmission
 
 ''' <summary>
-''' Issue 3: the records of the transmission database, the cash desk configuration over GData,
+''' The records of the transmission database, the cash desk configuration over GData,
 ''' raw access, the log and the scrub, through GT and the record classes as a host uses them.
 ''' </summary>
 Public Class RecordTests

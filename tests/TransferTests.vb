@@ -5,7 +5,7 @@ Imports Xunit
 Imports GTransmission
 
 ''' <summary>
-''' Issue 4: planning files, transmission models, disk and local transfers. Every folder and model
+''' Planning files, transmission models, disk and local transfers. Every folder and model
 ''' these tests make is named T4... inside the shared install.
 ''' </summary>
 Public Class TransferTests
