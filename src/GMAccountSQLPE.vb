@@ -16,7 +16,6 @@ Public Class GMAccountSQLPE
         Dim lrs_rdoResultResult As GBasic.GMDBResultSet
         Dim lo_VersionNumber As New GBasic.GBString
         Dim lo_SeasonCode As New GBasic.GBString
-        Dim lo_MDBName As New GBasic.GBString
         Dim ls_cashStateInternalRefSQLIN As String
 
 
@@ -30,8 +29,6 @@ Public Class GMAccountSQLPE
         ' before anything is opened.
         lb_ret = GBasicGBGlobal_definst.GB.CopyFile(GBasicGBGlobal_definst.GB.G7Path & "\modeldb\GImportExport.mdb", GBasicGBGlobal_definst.GB.G7Path & "\Model\PartialDataTransfer\GImportExport.mdb", True)
         If Not lb_ret Then GoTo ExitFunction
-
-        lo_MDBName.Value = GBasicGBGlobal_definst.GB.G7Path & "\Model\PartialDataTransfer\GImportExport.mdb"
 
 
         ' s'il y a des caisses

@@ -22,8 +22,6 @@ Imports GBasic
         Dim s_versionGcode As New GBasic.GBString
         Dim GDB_dbPartial As GBasic.GMDB = Nothing
         Dim GDSN_destinationPartial As GBasic.GDsn = Nothing
-        Dim GDSN_sourcePartialDsn As New GBasic.GDsn
-        Dim s_tmp As New GBasic.GBString
         Dim s_masterInvoice As String
 
         'détruire la base déjà existante pour être sur qu'il n'y a aucunes traces de l'ancienne
@@ -37,11 +35,7 @@ Imports GBasic
         b_result = GBasicGBGlobal_definst.GB.CopyFile(GBasicGBGlobal_definst.GB.G7Path & "\modeldb\GImportExport.mdb", GBasicGBGlobal_definst.GB.G7Path & "\Model\PartialDataTransfer\GImportExport.mdb", True)
         ' The fresh copy from modeldb is the empty template; if the copy fails the result is
         ' EFRBasicError.
-        If b_result = False Then
-            GoTo EndFunction
-        Else
-            s_tmp.Value = GBasicGBGlobal_definst.GB.G7Path & "\Model\PartialDataTransfer\GImportExport.mdb"
-        End If
+        If b_result = False Then GoTo EndFunction
 
         'verifier la continuité des factures
         s_sqlstring = "SELECT Code FROM Invoice WHERE CompanyCode" & p_companyCode.VBtoSQLEgal()

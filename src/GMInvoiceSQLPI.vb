@@ -128,8 +128,6 @@ Imports GBasic.GDeclaration
         Dim lNbOfRecords As Integer
         Dim bValue As New GBasic.GBBoolean
         Dim l_Path As New GBasic.GBString
-        Dim l_sourceDescDate As String = String.Empty
-        Dim l_sourceDesc As String = String.Empty
 
         ' The package data is read from this fixed file, not from ps_basePath. ImportBase unzips
         ' each package right before calling this method, one package at a time.

@@ -965,9 +965,6 @@ Public Class GMTransmission
     End Sub
 
     Private Function CopyCashStatesNetwork(ByRef SCashStates As GSale.GCollectionGSCashState) As Boolean
-        Dim GCS As New GData.GCashDesk
-        Dim GCD As New GData.GCashDesk
-        Dim TC As New GTransmissionConfig
         Dim sc As GSale.GSCashState
         Dim RemoteFileName As String
         Dim RemoteComp As String = String.Empty
@@ -1078,7 +1075,6 @@ L1:
         Dim MyResult As GMDBResultSet = Nothing
         Dim NbItem As Integer
         Dim TC As New GTransmissionConfig
-        Dim TS As New GTransmissionState
 
         SQLQuery = "SELECT CashDesk.Code,CashDesk.Label"
 
@@ -1131,7 +1127,6 @@ L1:
         Dim MyResult As GMDBResultSet = Nothing
         Dim NbItem As Integer
         Dim TC As New GTransmissionConfig
-        Dim TS As New GTransmissionState
 
         SQLQuery = "SELECT Code,Label"
 

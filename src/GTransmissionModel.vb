@@ -306,7 +306,6 @@ DataError:
         Dim strFileList As String = String.Empty
         Dim ret As Short
         Dim TMFile As GTransmissionModelFile
-        Dim objDrive As New GBasic.GDrive
 
         ' Databases are disconnected so their files can be read while zipping. Every way out of
         ' this function reconnects them.
