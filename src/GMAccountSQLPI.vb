@@ -41,7 +41,7 @@ Public Class GMAccountSQLPI
             Exit Function
           End If
         End If
-      ' For any mode other than these two, MyPath stays empty and the accessibility check at 40
+      ' For any mode other than these two, MyPath stays empty and the accessibility check below
       ' decides the result.
       Case ETransMode.ETModeLocal
         MyPath = GB.GPath & "\WorkTrans\"
@@ -53,7 +53,7 @@ Public Class GMAccountSQLPI
       ' backslash. The local path does; in disk mode GB.Drive is used as given.
       TheFile = MyPath & "GAExp*.zip"
       TheFile = Dir(TheFile)
-      ' The whole file list is collected before any unzip or delete, so the Kill at 60 never runs
+      ' The whole file list is collected before any unzip or delete, so the Kill below never runs
       ' while the Dir() enumeration is still open. Files are handled in the order Dir returns
       ' them, and nothing here sorts that list.
       Do While TheFile <> ""
@@ -122,8 +122,6 @@ Public Class GMAccountSQLPI
     Dim CashStateCanBeTransmitted As New GBBoolean
     Dim querystring As String
     Dim nbr As Integer
-    ' Drops all eighteen tmp_ tables and ignores each result, so a table that does not exist does
-    ' not stop the others. The list must match the SELECT INTO statements at 135 to 204.
     Dim RS As DAO.Recordset
 
     'Open GImportExport Database
@@ -133,9 +131,9 @@ Public Class GMAccountSQLPI
     bGood = TmpCFG.Init(GIETmpPath.Value)
 
     If bGood = True Then
-      ' Geski is read through GA, not TmpCFG. The version compared at 120 therefore comes from
+      ' Geski is read through GA, not TmpCFG. The version compared below therefore comes from
       ' that connection, not from GImportExport.mdb. If the query returns no row, CurrentVersion
-      ' keeps its initial String.Empty and the check at 120 still runs.
+      ' keeps its initial String.Empty and the check below still runs.
       querystring = "SELECT VersionNumber FROM Geski"
       bGood = GA.ExecuteQueryWithResult(querystring, VersionSet, nbr)
       If nbr > 0 Then
@@ -176,7 +174,7 @@ Public Class GMAccountSQLPI
           End If
           Call CurrentTransSet.Close()
           ' SELECT INTO cannot create a table that already exists. Any run that stopped before the
-          ' drop at 1079 leaves these tables behind, so they are cleared here first. DropTmpTable
+          ' drop after the merge leaves these tables behind, so they are cleared here first. DropTmpTable
           ' ignores each result, so tables that are already absent do not stop the import.
           Call DropTmpTable()
           'Code directly from GCashState.TransferToOtherBase
@@ -433,13 +431,13 @@ Public Class GMAccountSQLPI
           If bGood = True Then
             ' This second transaction holds every UPDATE and INSERT for all eighteen tables, so a
             ' failure part-way leaves the live tables as they were before this file. The copy from
-            ' the export into the tmp tables (213 to 356) runs between the two transactions and is
+            ' the export into the tmp tables, above, runs between the two transactions and is
             ' covered by neither.
             bGood = GA.BeginTransaction
           End If
           ' The function returns EFRBasicError here if the merge transaction cannot start or if
-          ' any copy failed. The tmp tables are not dropped on this path; the DropTmpTable call at
-          ' 126 removes them on the next import. TmpCFG is disposed here as well.
+          ' any copy failed. The tmp tables are not dropped on this path; the DropTmpTable call
+          ' before the tables are created removes them on the next import. TmpCFG is disposed here as well.
           If bGood = False Then
             UpdateFromGImportExport = EFunctionReturn.EFRBasicError
             TmpCFG.Dispose()
@@ -1216,6 +1214,8 @@ Public Class GMAccountSQLPI
     UpdateFromGImportExport = EFunctionReturn.EFRBasicError
   End Function
 
+  ' Drops all eighteen tmp_ tables and ignores each result, so a table that does not exist does
+  ' not stop the others. The list must match the SELECT INTO statements of UpdateFromGImportExport.
   Private Sub DropTmpTable()
     Dim tmpQuery As String
     tmpQuery = "DROP TABLE tmp_CashState"
