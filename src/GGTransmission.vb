@@ -317,7 +317,7 @@ Public Class GGTransmission
         End If
     End Sub
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         Config = New GConfig
         MMessage = New GMMessage
         MDB = New GMDB
@@ -331,12 +331,12 @@ Public Class GGTransmission
     End Sub
 
     ''' <summary>
-    ''' Class_Initialize_Renamed creates Config and MDB, which Init relies on.
+    ''' Class_Initialize creates Config and MDB, which Init relies on.
     ''' </summary>
     Public Sub New()
         ConfigMail = New GConfigMail
         TransNet = New GTransNet
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
     ''' <summary>

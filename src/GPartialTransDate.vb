@@ -47,7 +47,7 @@ Option Explicit On
 	''' <summary>
 	''' Sets .Value on the holders, so the holders must already exist; New creates them first.
 	''' </summary>
-	Private Sub Class_Initialize_Renamed()
+	Private Sub Class_Initialize()
 		mvarCompanyCode.Value = ""
 		mvarTFunction = GDeclaration.ETypeOfTransmission.ETOTNone
 		' The OLE Automation zero date serves as the empty date.
@@ -56,6 +56,6 @@ Option Explicit On
 	Public Sub New()
 		mvarCompanyCode = New GBasic.GBString
 		mvarTransmissionDate = New GBasic.GBDate
-		Class_Initialize_Renamed()
+		Class_Initialize()
 	End Sub
 End Class

@@ -69,7 +69,7 @@ Option Strict Off
 		AddNew = GOK
 	End Function
 	
-	Private Enum Error_Renamed
+	Private Enum ELabel
 		EMandatoryCompanyCode
 		EMandatoryNameConfig
 	End Enum
@@ -85,12 +85,12 @@ Option Strict Off
 		
 		' TypeConfig, CashDeskCode and TransmissionDate are not required here.
 		If mvarCompanyCode.Value = "" Then
-			GGlobal.GTI.Error.Init(GGlobal.MMessage, 5, Error_Renamed.EMandatoryCompanyCode, GBasic.GDeclaration.EErrorLevel.EImportant, "GSCTransmissionState", "Mandatory", "", "", 0, "")
+			GGlobal.GTI.Error.Init(GGlobal.MMessage, 5, ELabel.EMandatoryCompanyCode, GBasic.GDeclaration.EErrorLevel.EImportant, "GSCTransmissionState", "Mandatory", "", "", 0, "")
 			GOK = False
 		End If
 		
 		If GOK And mvarNameConfig.Value = "" Then
-			GGlobal.GTI.Error.Init(GGlobal.MMessage, 5, Error_Renamed.EMandatoryNameConfig, GBasic.GDeclaration.EErrorLevel.EImportant, "GSCTransmissionState", "Mandatory", "", "", 0, "")
+			GGlobal.GTI.Error.Init(GGlobal.MMessage, 5, ELabel.EMandatoryNameConfig, GBasic.GDeclaration.EErrorLevel.EImportant, "GSCTransmissionState", "Mandatory", "", "", 0, "")
 			GOK = False
 		End If
 		

@@ -12,14 +12,14 @@ Public Class GTGlobal
 	End Property
 	
 	
-	Private Sub Class_Initialize_Renamed()
+	Private Sub Class_Initialize()
 		If GGlobal.GTI Is Nothing Then
 			GGlobal.GTI = New GGTransmission
 			GGlobal.InitOK = False
 		End If
 	End Sub
 	Public Sub New()
-		Class_Initialize_Renamed()
+		Class_Initialize()
 	End Sub
 	
 End Class

@@ -148,7 +148,7 @@ Imports GData
 
 	End Function
 
-	Private Enum Error_Renamed
+	Private Enum ELabel
 		EMandatoryCompanyCode
 		EMandatoryCashDeskCode
 	End Enum
@@ -162,10 +162,10 @@ Imports GData
 		GOK = True
 
 		If mvarCompanyCode.Value = "" Then
-			GGlobal.GTI.Error.Init(GGlobal.MMessage, 4, Error_Renamed.EMandatoryCompanyCode, GBasic.GDeclaration.EErrorLevel.EImportant, "GTransmissionConfig", "Mandatory", "", "", 0, "")
+			GGlobal.GTI.Error.Init(GGlobal.MMessage, 4, ELabel.EMandatoryCompanyCode, GBasic.GDeclaration.EErrorLevel.EImportant, "GTransmissionConfig", "Mandatory", "", "", 0, "")
 			GOK = False
 		ElseIf mvarCashDeskCode.Value = "" Then
-			GGlobal.GTI.Error.Init(GGlobal.MMessage, 4, Error_Renamed.EMandatoryCashDeskCode, GBasic.GDeclaration.EErrorLevel.EImportant, "GTransmissionConfig", "Mandatory", "", "", 0, "")
+			GGlobal.GTI.Error.Init(GGlobal.MMessage, 4, ELabel.EMandatoryCashDeskCode, GBasic.GDeclaration.EErrorLevel.EImportant, "GTransmissionConfig", "Mandatory", "", "", 0, "")
 			GOK = False
 		End If
 		Mandatory = GOK

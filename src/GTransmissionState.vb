@@ -9,7 +9,7 @@ Imports GData
 Public Class GTransmissionState
 
 
-    Private Enum Error_Renamed
+    Private Enum ELabel
         EMandatoryCashDeskCode
     End Enum
 
@@ -123,7 +123,7 @@ Public Class GTransmissionState
 
         ' Only the cash desk code is mandatory. TFunction and TransmissionDate are never checked.
         If mvarCashDeskCode.Value = "" Then
-            GTI.Error.Init(MMessage, 2, Error_Renamed.EMandatoryCashDeskCode, GBasic.GDeclaration.EErrorLevel.ErrorLevelError, "GTransmissionState", "Mandatory", "", "", 0, "")
+            GTI.Error.Init(MMessage, 2, ELabel.EMandatoryCashDeskCode, GBasic.GDeclaration.EErrorLevel.ErrorLevelError, "GTransmissionState", "Mandatory", "", "", 0, "")
             Mandatory = False
         End If
 
